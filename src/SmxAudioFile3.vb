@@ -657,7 +657,7 @@ Public Class SmxAudioFile3
 		' se agrega matadata.
 		Dim pPropNames As PropVariant = Nothing
 		Dim pValues As PropVariant
-		Dim propNamePtr As Integer
+		Dim propNamePtr As Long
 		Dim propName As String
 		Dim propValue As String
 		Dim mdLst As New List(Of KeyValuePair(Of String, String))
@@ -674,12 +674,12 @@ Public Class SmxAudioFile3
 			pMetadata.GetAllPropertyNames(pPropNames)
 
 			' Bucle por las propiedades
-			propNamePtr = pPropNames.blobVal.Data.ToInt32
+			propNamePtr = pPropNames.blobVal.Data.ToInt64
 			Dim i = 0
 			While i <= pPropNames.blobVal.Length - 1
 				' El puntero tiene que ser alento y deferencial desde y hasta un apuntador por cada elm.
 				' ilmt: Los blob son los arreglos de propiedad.Esta rara opción da acceso directo a la fuente
-				propName = Marshal.PtrToStringAuto(CType(Marshal.ReadInt32(CType(propNamePtr, IntPtr)), IntPtr))
+				propName = Marshal.PtrToStringAuto(Marshal.ReadIntPtr(CType(propNamePtr, IntPtr)))
 				pMetadata.GetProperty(propName, pValues)
 				propValue = (Marshal.PtrToStringAuto(pValues.pointerValue))
 

@@ -168,7 +168,7 @@ Public NotInheritable Class SmxPlayer
 				Throw New ArgumentException("No Output Device was specified.")
 			End If
 
-			If params.OutputDevice.Type <> SmxDeviceInfo.DeviceTypeEnum.Render Then
+			If params.OutputDevice.Type <> Smx.DeviceTypeEnum.Render Then
 				Throw New ArgumentException($"The Output Device specified ({params.OutputDevice.Name}) is not a render device.")
 			End If
 
@@ -572,7 +572,7 @@ Public NotInheritable Class SmxPlayer
 
 		_lastBufferRenderTime = DateAndTime.Now
 
-		Thread.CurrentThread.DisableComObjectEagerCleanup()
+		If Type.GetType("Mono.Runtime") Is Nothing Then Thread.CurrentThread.DisableComObjectEagerCleanup()
 
 		If useMMCSS Then
 			' MMCSS characteristics belong to the OS thread, so the managed thread is pinned to it
@@ -583,7 +583,7 @@ Public NotInheritable Class SmxPlayer
 
 			' The three values handled here are the ones the code logs as registration failures.
 			' Any other handle is kept and reverted when the loop ends.
-			Select Case mmcssHandle.ToInt32()
+			Select Case mmcssHandle.ToInt64()
 				Case 1550
 					___BRDebug.Append2(___BRDebug.DebugMode, $"Renderer: Not using MMCSS as Task Name '{Smx.MMCSSClassName}' is invalid.")
 					useMMCSS = False
@@ -712,11 +712,11 @@ Public NotInheritable Class SmxPlayer
 													___BRDebug.Append2(___BRDebug.DebugMode, $"Renderer: PostRenderWait is set, waiting for {Smx.PostRenderWait}")
 
 													metRenderEvent.WaitOne(Smx.PostRenderWait)
-													audioEndReason = _endReachedReason
 
 												End If
 											End If
 
+											audioEndReason = _endReachedReason
 											endReached = True
 											keepThreadAlive = False
 										End If
@@ -1936,7 +1936,6 @@ Public NotInheritable Class SmxPlayer
 			FinalReleaseComObject(pAttr, "pAttr")
 			FinalReleaseComObject(pStore, "pStore")
 			FinalReleaseComObject(_SourceResolver, "_SourceResolver")
-			FinalReleaseComObject(_MediaSource, "_MediaSource")
 			___BRDebug.ExitMethod2(___BRDebug.DebugMode, $"({_playerNumber})")
 		End Try
 	End Function
@@ -1993,9 +1992,9 @@ Public NotInheritable Class SmxPlayer
 												 ' The metadata is read on an STA thread.
 												 _MetadataProvider.GetMFMetadata(_PresentationDescriptor, 0, 0, pMetadata)
 												 pMetadata.GetAllPropertyNames(propertyNames)
-												 Dim pName As Integer = propertyNames.blobVal.Data.ToInt32()
+												 Dim pName As Long = propertyNames.blobVal.Data.ToInt64()
 												 For index As Integer = 0 To propertyNames.blobVal.Length - 1
-													 propertyName = Marshal.PtrToStringAuto(New IntPtr(Marshal.ReadInt32(New IntPtr(pName))))
+													 propertyName = Marshal.PtrToStringAuto(Marshal.ReadIntPtr(New IntPtr(pName)))
 													 pMetadata.GetProperty(propertyName, propertyValue)
 													 Dim propertyText As String = Marshal.PtrToStringAuto(propertyValue.pointerValue)
 													 values.Add(New Tuple(Of String, String)(propertyName, propertyText))

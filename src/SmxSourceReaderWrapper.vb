@@ -96,7 +96,7 @@ Friend Class SmxSourceReaderWrapper
 
 		' Turns off the runtime's eager cleanup of COM wrappers on this thread. Close calls
 		' CleanupUnusedObjectsInCurrentContext instead.
-		Thread.CurrentThread.DisableComObjectEagerCleanup()
+		If Type.GetType("Mono.Runtime") Is Nothing Then Thread.CurrentThread.DisableComObjectEagerCleanup()
 
 		Try
 			' Create the source reader.

@@ -1,0 +1,109 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Helpers: WAV files made for a run, what the stand-in devices played, and waiting.
+''' </summary>
+Friend Module TestAudio
+
+	Public ReadOnly Property TempFolder As String = Path.Combine(Path.GetTempPath(), "smx5-tests-" & Guid.NewGuid().ToString("N"))
+
+	''' <summary>
+	''' 16-bit PCM; each second has its own tone, 440 Hz + 220 Hz × the second's index.
+	''' </summary>
+	Public Function WavBytes(rate As Integer, channels As Integer, seconds As Double, Optional tags As String()() = Nothing, Optional tone As Func(Of Integer, Double) = Nothing) As Byte()
+		If tone Is Nothing Then tone = Function(s) 440 + 220 * s
+		Dim frames As Integer = CInt(rate * seconds)
+		Dim ms As New MemoryStream()
+		Dim w As New BinaryWriter(ms)
+		w.Write("RIFF".ToCharArray()) : w.Write(0) : w.Write("WAVEfmt ".ToCharArray())
+		w.Write(16) : w.Write(1S) : w.Write(CShort(channels)) : w.Write(rate) : w.Write(rate * channels * 2) : w.Write(CShort(channels * 2)) : w.Write(16S)
+		If tags IsNot Nothing Then
+			Dim info As New MemoryStream()
+			Dim iw As New BinaryWriter(info)
+			iw.Write("INFO".ToCharArray())
+			For Each tag As String() In tags
+				Dim value As Byte() = System.Text.Encoding.UTF8.GetBytes(tag(1) & ChrW(0))
+				iw.Write(tag(0).ToCharArray()) : iw.Write(value.Length) : iw.Write(value)
+				If value.Length Mod 2 = 1 Then iw.Write(CByte(0))
+			Next
+			w.Write("LIST".ToCharArray()) : w.Write(CInt(info.Length)) : w.Write(info.ToArray())
+		End If
+		w.Write("data".ToCharArray()) : w.Write(frames * channels * 2)
+		Dim phase As Double = 0
+		For i As Integer = 0 To frames - 1
+			phase += 2 * Math.PI * tone(i \ rate) / rate
+			Dim value As Short = CShort(10000 * Math.Sin(phase))
+			For c As Integer = 1 To channels
+				w.Write(value)
+			Next
+		Next
+		w.Flush()
+		Dim bytes As Byte() = ms.ToArray()
+		BitConverter.GetBytes(bytes.Length - 8).CopyTo(bytes, 4)
+		Return bytes
+	End Function
+
+	Public Function WriteWav(name As String, rate As Integer, channels As Integer, seconds As Double, Optional tags As String()() = Nothing, Optional tone As Func(Of Integer, Double) = Nothing) As String
+		Directory.CreateDirectory(TempFolder)
+		Dim file As String = Path.Combine(TempFolder, name)
+		IO.File.WriteAllBytes(file, WavBytes(rate, channels, seconds, tags, tone))
+		Return file
+	End Function
+
+	''' <summary>
+	''' The samples of a WAV written by the stand-in or by WavBytes, interleaved.
+	''' </summary>
+	Public Function ReadWav(file As String, ByRef rate As Integer, ByRef channels As Integer) As Short()
+		Dim bytes As Byte()
+		Using fs As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+			bytes = New Byte(CInt(fs.Length) - 1) {}
+			fs.Read(bytes, 0, bytes.Length)
+		End Using
+		channels = BitConverter.ToInt16(bytes, 22)
+		rate = BitConverter.ToInt32(bytes, 24)
+		Dim samples((bytes.Length - 44) \ 2 - 1) As Short
+		Buffer.BlockCopy(bytes, 44, samples, 0, samples.Length * 2)
+		Return samples
+	End Function
+
+	''' <summary>
+	''' Gives each render device a fresh folder to write what it plays to.
+	''' </summary>
+	Public Function NewOutputFolder() As String
+		Dim folder As String = Path.Combine(TempFolder, "out-" & Guid.NewGuid().ToString("N"))
+		Environment.SetEnvironmentVariable("SMX5_STANDIN_OUTPUT", folder)
+		Return folder
+	End Function
+
+	Public Function Device(type As Smx.DeviceTypeEnum, name As String) As SmxDeviceInfo
+		Return SmxDeviceEnumerator.EnumerateDevices(type).Single(Function(d) d.Name = name)
+	End Function
+
+	Public Function WaitFor(condition As Func(Of Boolean), seconds As Double) As Boolean
+		Dim until As Date = Date.Now.AddSeconds(seconds)
+		While Not condition()
+			If Date.Now > until Then Return False
+			Thread.Sleep(10)
+		End While
+		Return True
+	End Function
+
+	''' <summary>
+	''' The tone of a stretch of one channel, from its zero crossings.
+	''' </summary>
+	Public Function Frequency(samples As Short(), channels As Integer, channel As Integer, rate As Integer, startFrame As Integer, frames As Integer) As Double
+		Dim crossings As Integer = 0
+		For f As Integer = startFrame + 1 To startFrame + frames - 1
+			If (samples((f - 1) * channels + channel) < 0) <> (samples(f * channels + channel) < 0) Then crossings += 1
+		Next
+		Return crossings / 2.0 / (frames / rate)
+	End Function
+
+	Public Function Peak(samples As Short(), channels As Integer, channel As Integer) As Integer
+		Dim max As Integer = 0
+		For i As Integer = channel To samples.Length - 1 Step channels
+			max = Math.Max(max, Math.Abs(CInt(samples(i))))
+		Next
+		Return max
+	End Function
+End Module
