@@ -305,18 +305,18 @@ Public Class Smx
 					' value.
 					s = CStr(key.GetValue("CueBufferCount", CueBufferCount))
 					i = CueBufferCount
-					Integer.TryParse(s, i)
+					If Not Integer.TryParse(s, i) Then i = CueBufferCount
 					CueBufferCount = i
 
 					span = MaxLoopDuration
 					' TimeSpan.ToString produces the constant format, which TimeSpan.TryParse
 					' accepts, so a missing value parses back into the current setting.
-					TimeSpan.TryParse(key.GetValue("MaxLoopDuration", MaxLoopDuration).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MaxLoopDuration", MaxLoopDuration).ToString(), span) Then span = MaxLoopDuration
 					MaxLoopDuration = span
 
 					s = CStr(key.GetValue("MaxLoops", MaxLoops))
 					i = MaxLoops
-					Integer.TryParse(s, i)
+					If Not Integer.TryParse(s, i) Then i = MaxLoops
 					MaxLoops = i
 
 					s = CStr(key.GetValue("MaxLoopRepeats", MaxLoopRepeats))
@@ -324,85 +324,85 @@ Public Class Smx
 					' value makes CUInt throw. The Catch below logs the exception, and every
 					' setting after this one keeps its previous value.
 					i = CInt(MaxLoopRepeats)
-					Integer.TryParse(s, i)
+					If Not Integer.TryParse(s, i) Then i = CInt(MaxLoopRepeats)
 					MaxLoopRepeats = CUInt(i)
 
 					span = MaxQueueDuration
-					TimeSpan.TryParse(key.GetValue("MaxQueueDuration", MaxQueueDuration).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MaxQueueDuration", MaxQueueDuration).ToString(), span) Then span = MaxQueueDuration
 					MaxQueueDuration = span
 
 					span = MinLoopDuration
-					TimeSpan.TryParse(key.GetValue("MinLoopDuration", MinLoopDuration).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MinLoopDuration", MinLoopDuration).ToString(), span) Then span = MinLoopDuration
 					MinLoopDuration = span
 
 					span = MinLoopEndBeforeAudioEnd
-					TimeSpan.TryParse(key.GetValue("MinLoopEndBeforeAudioEnd", MinLoopEndBeforeAudioEnd).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MinLoopEndBeforeAudioEnd", MinLoopEndBeforeAudioEnd).ToString(), span) Then span = MinLoopEndBeforeAudioEnd
 					MinLoopEndBeforeAudioEnd = span
 
 					span = MinLoopStart
-					TimeSpan.TryParse(key.GetValue("MinLoopStart", MinLoopStart).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MinLoopStart", MinLoopStart).ToString(), span) Then span = MinLoopStart
 					MinLoopStart = span
 
 					span = MaxSeekBeforeAudioEnd
-					TimeSpan.TryParse(key.GetValue("MaxSeekBeforeAudioEnd", MaxSeekBeforeAudioEnd).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MaxSeekBeforeAudioEnd", MaxSeekBeforeAudioEnd).ToString(), span) Then span = MaxSeekBeforeAudioEnd
 					MaxSeekBeforeAudioEnd = span
 
 					span = OpenTimeout
-					TimeSpan.TryParse(key.GetValue("OpenTimeout", OpenTimeout).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("OpenTimeout", OpenTimeout).ToString(), span) Then span = OpenTimeout
 					OpenTimeout = span
 
 					span = SilenceFlushDuration
-					TimeSpan.TryParse(key.GetValue("SilenceFlushDuration", SilenceFlushDuration).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("SilenceFlushDuration", SilenceFlushDuration).ToString(), span) Then span = SilenceFlushDuration
 					SilenceFlushDuration = span
 
 					span = PostRenderWait
-					TimeSpan.TryParse(key.GetValue("PostRenderWait", PostRenderWait).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("PostRenderWait", PostRenderWait).ToString(), span) Then span = PostRenderWait
 					PostRenderWait = span
 
 					span = AudioClientBufferSize
-					TimeSpan.TryParse(key.GetValue("AudioClientBufferSize", AudioClientBufferSize).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("AudioClientBufferSize", AudioClientBufferSize).ToString(), span) Then span = AudioClientBufferSize
 					AudioClientBufferSize = span
 
 					' CStr of a Boolean gives "True" or "False", which Boolean.TryParse accepts.
 					s = CStr(key.GetValue("UseMMCSS", UseMMCSS))
 					Dim b As Boolean = UseMMCSS
-					Boolean.TryParse(s, b)
+					If Not Boolean.TryParse(s, b) Then b = UseMMCSS
 					UseMMCSS = b
 
 					' This value is taken as text without any parsing.
 					MMCSSClassName = CStr(key.GetValue("MMCSSClassName", MMCSSClassName))
 
 					span = StarvationThreshold
-					TimeSpan.TryParse(key.GetValue("StarvationThreshold", StarvationThreshold).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("StarvationThreshold", StarvationThreshold).ToString(), span) Then span = StarvationThreshold
 					StarvationThreshold = span
 
 					s = CStr(key.GetValue("EnableMfStreamMetadata", EnableMfStreamMetadata))
 					b = EnableMfStreamMetadata
-					Boolean.TryParse(s, b)
+					If Not Boolean.TryParse(s, b) Then b = EnableMfStreamMetadata
 					EnableMfStreamMetadata = b
 
 					s = CStr(key.GetValue("MFNETSOURCE_AUTORECONNECTLIMIT", MFNETSOURCE_AUTORECONNECTLIMIT))
 					i = MFNETSOURCE_AUTORECONNECTLIMIT
-					Integer.TryParse(s, i)
+					If Not Integer.TryParse(s, i) Then i = MFNETSOURCE_AUTORECONNECTLIMIT
 					MFNETSOURCE_AUTORECONNECTLIMIT = i
 
 					span = MFNETSOURCE_BUFFERINGTIME
-					TimeSpan.TryParse(key.GetValue("MFNETSOURCE_BUFFERINGTIME", MFNETSOURCE_BUFFERINGTIME).ToString(), span)
+					If Not TimeSpan.TryParse(key.GetValue("MFNETSOURCE_BUFFERINGTIME", MFNETSOURCE_BUFFERINGTIME).ToString(), span) Then span = MFNETSOURCE_BUFFERINGTIME
 					MFNETSOURCE_BUFFERINGTIME = span
 
 					s = CStr(key.GetValue("MFNETSOURCE_MAXBUFFERTIMEMS", MFNETSOURCE_MAXBUFFERTIMEMS))
 					i = MFNETSOURCE_MAXBUFFERTIMEMS
-					Integer.TryParse(s, i)
+					If Not Integer.TryParse(s, i) Then i = MFNETSOURCE_MAXBUFFERTIMEMS
 					MFNETSOURCE_MAXBUFFERTIMEMS = i
 
 					s = CStr(key.GetValue("MFNETSOURCE_ENABLE_PRIVATEMODE", MFNETSOURCE_ENABLE_PRIVATEMODE))
 					b = MFNETSOURCE_ENABLE_PRIVATEMODE
-					Boolean.TryParse(s, b)
+					If Not Boolean.TryParse(s, b) Then b = MFNETSOURCE_ENABLE_PRIVATEMODE
 					MFNETSOURCE_ENABLE_PRIVATEMODE = b
 
 					s = CStr(key.GetValue("MFNETSOURCE_THINNINGENABLED", MFNETSOURCE_THINNINGENABLED))
 					b = MFNETSOURCE_THINNINGENABLED
-					Boolean.TryParse(s, b)
+					If Not Boolean.TryParse(s, b) Then b = MFNETSOURCE_THINNINGENABLED
 					MFNETSOURCE_THINNINGENABLED = b
 				End If
 			End Using

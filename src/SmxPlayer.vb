@@ -184,6 +184,7 @@ Public NotInheritable Class SmxPlayer
 
 			_state = PlayerStateEnum.Opening
 			___BRDebug.Append($"OpenInternal: Changed state to  '{_state}'")
+			_openParams = params
 
 			' Opus is chosen by file extension only, and only for AudioFile. Every later branch
 			' between _OpusReader and _SourceReaderWrapper depends on this flag.
@@ -218,7 +219,6 @@ Public NotInheritable Class SmxPlayer
 			End If
 
 			_outputDevice = params.OutputDevice
-			_openParams = params
 			_stretch = (params.Rate <> 1)
 
 			Try
@@ -954,7 +954,7 @@ Public NotInheritable Class SmxPlayer
 
 			' -1 means the volume was stored but not applied. 1 is returned when there is no
 			' stream volume or no open parameters.
-			Case PlayerStateEnum.Closing, PlayerStateEnum.Closed, PlayerStateEnum.Opening
+			Case PlayerStateEnum.Closing, PlayerStateEnum.Closed
 				Return -1
 			Case Else
 				Dim result As Integer = 1

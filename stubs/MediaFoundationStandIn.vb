@@ -234,7 +234,7 @@ Friend Class StandInSourceResolver
 			request.ReadWriteTimeout = 60000
 			Return request.GetResponse().GetResponseStream()
 		End If
-		Return New FileStream(url, FileMode.Open, FileAccess.Read, FileShare.Read)
+		Return New FileStream(url, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
 	End Function
 
 	Public Function EndCreateObjectFromURL(pResult As IMFAsyncResult, ByRef pObjectType As Integer, ByRef ppObject As Object) As Integer Implements IMFSourceResolver.EndCreateObjectFromURL

@@ -107,3 +107,79 @@ Friend Module TestAudio
 		Return max
 	End Function
 End Module
+
+''' <summary>
+''' A player with its events recorded as text, and the folder its device writes to.
+''' </summary>
+Friend Class PlayerRun
+	Implements IDisposable
+
+	Public ReadOnly Player As New SmxPlayer(1, "tests")
+	Public ReadOnly Output As String = NewOutputFolder()
+	Private ReadOnly _events As New List(Of String)
+	Public DeviceName As String = "Speakers"
+
+	Public Sub New()
+		If Not Smx.IsInitialised Then Smx.InitialiseLibrary(DebugMode.Normal)
+		AddHandler Player.Opened, Sub(s, e) Add($"Opened {e.Duration}")
+		AddHandler Player.Started, Sub(s, e) Add("Started")
+		AddHandler Player.Paused, Sub(s, e) Add("Paused")
+		AddHandler Player.Stopped, Sub(s, e) Add($"Stopped")
+		AddHandler Player.Closed, Sub(s, e) Add("Closed")
+		AddHandler Player.AudioEndReached, Sub(s, e) Add($"End {e.Reason}")
+		AddHandler Player.LoopStarted, Sub(s, e) Add($"LoopStarted {e.Reference}")
+		AddHandler Player.LoopEnded, Sub(s, e) Add($"LoopEnded {e.Reference} {e.ExitedType}")
+		AddHandler Player.MetadataChanged, Sub(s, e) Add("MetadataChanged")
+	End Sub
+
+	Private Sub Add(text As String)
+		SyncLock _events
+			_events.Add(text)
+		End SyncLock
+	End Sub
+
+	Public ReadOnly Property Events As String()
+		Get
+			SyncLock _events
+				Return _events.ToArray()
+			End SyncLock
+		End Get
+	End Property
+
+	Public Function Open(source As String, Optional type As SmxTypes.AudioSourceTypeEnum = SmxTypes.AudioSourceTypeEnum.AudioFile, Optional rate As Single = 1, Optional preservePitch As Boolean = False, Optional channels As SmxTypes.SmxChannelsEnum = 0) As Task(Of Integer)
+		Return Player.OpenAsync(New SmxOpenSourceParams With {.AudioSource = source, .SourceType = type, .OutputDevice = Device(Smx.DeviceTypeEnum.Render, DeviceName), .Rate = rate, .PreservePitch = preservePitch, .Channels = channels})
+	End Function
+
+	''' <summary>
+	''' Waits for AudioEndReached (one more than the given count) and returns the last one.
+	''' </summary>
+	Public Function WaitForEnd(Optional seen As Integer = 0, Optional seconds As Double = 15) As String
+		Dim ends = Function() Events.Where(Function(e) e.StartsWith("End ")).ToArray()
+		Assert.True(WaitFor(Function() ends().Length > seen, seconds), String.Join(", ", Events))
+		Return ends().Last()
+	End Function
+
+	''' <summary>
+	''' Cues at the start, plays to the end and returns the end's reason.
+	''' </summary>
+	Public Function PlayToEnd() As String
+		Dim seen As Integer = Events.Count(Function(e) e.StartsWith("End "))
+		Player.Cue(TimeSpan.Zero)
+		Assert.Equal(0, Player.PlayAsync().Result)
+		Return WaitForEnd(seen)
+	End Function
+
+	''' <summary>
+	''' What the device played, from its first sound on.
+	''' </summary>
+	Public Function Played(ByRef rate As Integer, ByRef channels As Integer) As Short()
+		Dim samples As Short() = ReadWav(Path.Combine(Output, DeviceName & ".wav"), rate, channels)
+		Dim first As Integer = Array.FindIndex(samples, Function(v) v <> 0)
+		Return samples.Skip(Math.Max(0, first - first Mod channels)).ToArray()
+	End Function
+
+	Public Sub Dispose() Implements IDisposable.Dispose
+		Player.Close()
+		Player.Dispose()
+	End Sub
+End Class
