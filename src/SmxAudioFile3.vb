@@ -429,7 +429,7 @@ Public Class SmxAudioFile3
 
 			If (_fileIsOpus) Then
 				' From samples to seconds
-				Dim position = TimeSpan.FromSeconds(nSamples / _opusReader.WaveFormat.nSamplesPerSec)
+				Dim position = TimeSpan.FromTicks(CLng(nSamples * TimeSpan.TicksPerSecond / _opusReader.WaveFormat.nSamplesPerSec))
 				_opusReader.Seek(position)
 			Else
 				' In git master mf-managed, solve casting ambiguity                    

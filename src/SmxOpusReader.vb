@@ -103,7 +103,7 @@ Friend Class SmxOpusReader
 
 	Public Sub Seek(position As TimeSpan)
 		SyncLock _lock
-			Dim frame As Long = Math.Max(0, Math.Min(position.Ticks * SampleRate \ TimeSpan.TicksPerSecond, _totalFrames))
+			Dim frame As Long = Math.Max(0, Math.Min((position.Ticks * SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond, _totalFrames))
 			If op_pcm_seek(_handle, frame) = 0 Then
 				_frame = frame
 			End If

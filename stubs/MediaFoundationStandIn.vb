@@ -535,11 +535,11 @@ Friend Class StandInSourceReader
 		Dim position As PropVariant = Marshal.PtrToStructure(Of PropVariant)(varPosition)
 		SyncLock _lock
 			Try
-				_source.SeekFrame(position.hVal * _source.SampleRate \ TimeSpan.TicksPerSecond)
+				_source.SeekFrame((position.hVal * _source.SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond)
 			Catch ex As COMException
 				Return ex.ErrorCode
 			End Try
-			_srcFrame = position.hVal * _source.SampleRate \ TimeSpan.TicksPerSecond
+			_srcFrame = (position.hVal * _source.SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond
 			_outFrame = _srcFrame * _outRate \ _source.SampleRate
 		End SyncLock
 		Return 0

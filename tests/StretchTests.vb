@@ -1,0 +1,59 @@
+Public Class StretchTests
+
+	<Fact>
+	Public Sub SpeedsUpKeepingThePitch()
+		Using run As New PlayerRun()
+			run.Open(WriteWav("fast.wav", 44100, 2, 3, tone:=Function(s) 440), rate:=1.5F, preservePitch:=True).Wait()
+			Assert.Equal(TimeSpan.FromSeconds(2), run.Player.RenderDuration)
+			run.Player.Cue(TimeSpan.Zero)
+			run.Player.PlayAsync().Wait()
+			Thread.Sleep(1000)
+			Assert.InRange(run.Player.Position.TotalSeconds, 1.2, 1.6)
+			Assert.Equal("End EndOfSource", run.WaitForEnd())
+			Dim rate, channels As Integer
+			Dim played As Short() = run.Played(rate, channels)
+			Assert.InRange(played.Length / channels / rate, 1.9, 2.15)
+			Assert.InRange(Frequency(played, 2, 0, rate, 10000, 44100), 430, 450)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub SlowsDownLoweringThePitch()
+		Using run As New PlayerRun()
+			run.Open(WriteWav("slow.wav", 44100, 2, 2, tone:=Function(s) 440), rate:=0.75F).Wait()
+			Assert.Equal("End EndOfSource", run.PlayToEnd())
+			Dim rate, channels As Integer
+			Dim played As Short() = run.Played(rate, channels)
+			Assert.InRange(played.Length / channels / rate, 2.55, 2.8)
+			Assert.InRange(Frequency(played, 2, 0, rate, 10000, 44100), 320, 340)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub SeeksWhileStretching()
+		Using run As New PlayerRun()
+			run.Open(WriteWav("stretchseek.wav", 44100, 2, 4), rate:=1.5F, preservePitch:=True).Wait()
+			run.Player.Cue(TimeSpan.Zero)
+			run.Player.PlayAsync().Wait()
+			Thread.Sleep(300)
+			run.Player.Seek(TimeSpan.FromSeconds(3))
+			run.WaitForEnd()
+			Dim rate, channels As Integer
+			Dim played As Short() = run.Played(rate, channels)
+			Assert.InRange(played.Length / channels / rate, 0.8, 1.4)
+			Assert.InRange(Frequency(played, 2, 0, rate, played.Length \ 2 - 20000, 15000), 1080, 1120)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub RefusesStretchingWhereItCannot()
+		Using run As New PlayerRun()
+			Dim lineIn As String = Device(Smx.DeviceTypeEnum.Capture, "Line In").ID
+			Dim refused = Assert.Throws(Of AggregateException)(Sub() run.Open(lineIn, SmxTypes.AudioSourceTypeEnum.LineIn, 1.5F).Wait())
+			Assert.IsType(Of ArgumentException)(refused.InnerException)
+			run.Open(WriteWav("noloops.wav", 44100, 2, 4), rate:=1.5F).Wait()
+			Dim reference As Integer
+			Assert.Throws(Of InvalidOperationException)(Sub() run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(1), 2, reference))
+		End Using
+	End Sub
+End Class
