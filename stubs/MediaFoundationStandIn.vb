@@ -606,7 +606,12 @@ Friend Class StandInSourceReader
 		Return result
 	End Function
 
+	''' <summary>
+	''' Nothing is queued here, so a flush only waits for a read in progress to finish.
+	''' </summary>
 	Public Sub Flush(dwStreamIndex As Integer) Implements IMFSourceReader.Flush
+		SyncLock _lock
+		End SyncLock
 	End Sub
 
 	Public Function GetPresentationAttribute(dwStreamIndex As Integer, ByRef guidAttribute As Guid, ByRef pvarAttribute As PropVariant) As Integer Implements IMFSourceReader.GetPresentationAttribute

@@ -63,6 +63,9 @@ Public Class LoopTests
 			OpenFourSeconds(run)
 			Dim reference As Integer
 			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(1), 3, reference)
+			run.Player.ClearLoops()
+			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(1), 3, reference)
+			Assert.Equal(1, reference)
 			run.Player.AddLoop(TimeSpan.FromSeconds(2), TimeSpan.FromSeconds(1), 3, reference)
 			Assert.Equal(2, reference)
 			run.Player.EnableLoop(1, False)
@@ -70,10 +73,6 @@ Public Class LoopTests
 			run.PlayToEnd()
 			Assert.DoesNotContain(run.Events, Function(e) e.StartsWith("Loop"))
 			Assert.Equal({440, 440, 660, 660, 880, 880, 1100, 1100}, Tones(run))
-			run.Player.ClearLoops()
-			run.Player.Cue(TimeSpan.Zero)
-			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(1), 3, reference)
-			Assert.Equal(1, reference)
 		End Using
 	End Sub
 
