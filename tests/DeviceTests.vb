@@ -34,8 +34,7 @@ Public Class DeviceTests
 		Try
 			Using run As New PlayerRun()
 				run.Open(WriteWav("unplug.wav", 44100, 2, 3)).Wait()
-				run.Player.Cue(TimeSpan.Zero)
-				run.Player.PlayAsync().Wait()
+				run.Start()
 				Thread.Sleep(500)
 				MMDeviceEnumerator.Unplug(Device(Smx.DeviceTypeEnum.Render, "Speakers").ID)
 				Assert.Contains(run.WaitForEnd(seconds:=3), {"End DeviceRemoved", "End RenderDeviceError", "End DeviceInvalidated"})
@@ -52,8 +51,7 @@ Public Class DeviceTests
 	Public Sub EndsAfterTheSessionIsDisconnected()
 		Using run As New PlayerRun()
 			run.Open(WriteWav("session.wav", 44100, 2, 5)).Wait()
-			run.Player.Cue(TimeSpan.Zero)
-			run.Player.PlayAsync().Wait()
+			run.Start()
 			Thread.Sleep(300)
 			MMDeviceEnumerator.DisconnectSessions(Device(Smx.DeviceTypeEnum.Render, "Speakers").ID, AudioSessionDisconnectReason.SessionDisconnected)
 			Dim started As Date = Date.Now

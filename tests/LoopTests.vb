@@ -83,8 +83,7 @@ Public Class LoopTests
 			Dim reference As Integer
 			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(2), 20, reference)
 			Assert.Equal(1035, run.Player.ExitLoop(Smx.ExitLoopEnum.ExitNow))
-			run.Player.Cue(TimeSpan.Zero)
-			run.Player.PlayAsync().Wait()
+			run.Start()
 			Assert.True(WaitFor(Function() run.Player.Position.TotalSeconds >= 2.3, 5))
 			Assert.Equal(1040, run.Player.ExitLoop(Smx.ExitLoopEnum.ExitAtNextEnd))
 			Assert.True(WaitFor(Function() run.Events.Contains("LoopEnded 1 None"), 5))
@@ -102,8 +101,7 @@ Public Class LoopTests
 			run.Open(WriteWav("exitnow.wav", 44100, 2, 5)).Wait()
 			Dim reference As Integer
 			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(2), 20, reference)
-			run.Player.Cue(TimeSpan.Zero)
-			run.Player.PlayAsync().Wait()
+			run.Start()
 			Assert.True(WaitFor(Function() run.Player.Position.TotalSeconds >= 1.5, 5))
 			Assert.Equal(0, run.Player.ExitLoop(Smx.ExitLoopEnum.ExitNow))
 			run.WaitForEnd()
@@ -118,8 +116,7 @@ Public Class LoopTests
 			OpenFourSeconds(run)
 			Dim reference As Integer
 			run.Player.AddLoop(TimeSpan.FromSeconds(1), TimeSpan.FromSeconds(1), 20, reference)
-			run.Player.Cue(TimeSpan.Zero)
-			run.Player.PlayAsync().Wait()
+			run.Start()
 			Assert.True(WaitFor(Function() run.Events.Contains("LoopStarted 1"), 5))
 			run.Player.Seek(TimeSpan.FromSeconds(3))
 			Assert.Contains("LoopEnded 1 ExitedEarly", run.Events)

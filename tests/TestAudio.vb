@@ -164,10 +164,14 @@ Friend Class PlayerRun
 	''' </summary>
 	Public Function PlayToEnd() As String
 		Dim seen As Integer = Events.Count(Function(e) e.StartsWith("End "))
-		Player.Cue(TimeSpan.Zero)
-		Assert.Equal(0, Player.PlayAsync().Result)
+		Start()
 		Return WaitForEnd(seen)
 	End Function
+
+	Public Sub Start()
+		Player.Cue(TimeSpan.Zero)
+		Assert.Equal(0, Player.PlayAsync().Result)
+	End Sub
 
 	''' <summary>
 	''' What the device played, from its first sound on.
