@@ -10,10 +10,7 @@ Public Class OpusTests
 			Assert.Equal(48000UI, run.Player.SourceFrequency)
 			Assert.True(run.Player.CanSeek AndAlso run.Player.CanPause)
 			Assert.Equal("End EndOfSource", run.PlayToEnd())
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / channels / rate, 1.9, 2.1)
-			Assert.InRange(Frequency(played, 2, 0, rate, 4800, 48000), 430, 450)
+			run.AssertPlayed(1.9, 2.1, 430, 450, 4800, 48000)
 
 			run.Player.Close()
 			run.Open(Opus).Wait()

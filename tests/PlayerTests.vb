@@ -97,10 +97,7 @@ Public Class PlayerTests
 			Assert.Equal(0, run.Player.Seek(TimeSpan.FromSeconds(2)))
 			Assert.True(WaitFor(Function() run.Player.Position >= TimeSpan.FromSeconds(2.2), 2))
 			run.WaitForEnd()
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / 2 / rate, 1.2, 1.5)
-			Assert.InRange(Frequency(played, 2, 0, rate, played.Length \ 2 - 22050, 22050), 860, 900)
+			run.AssertPlayed(1.2, 1.5, 860, 900, -22050, 22050)
 
 			' A target past the end is moved back to MaxSeekBeforeAudioEnd before it.
 			run.Player.Cue(TimeSpan.Zero)

@@ -49,10 +49,7 @@ Public Class SourceTests
 			Assert.Equal(1036, run.Player.Seek(TimeSpan.FromSeconds(0.5)))
 			Assert.Equal("End EndOfSource", run.WaitForEnd())
 			Assert.Equal(1, run.Events.Count(Function(e) e = "MetadataChanged"))
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / channels / rate, 0.95, 1.1)
-			Assert.InRange(Frequency(played, 2, 0, rate, 2000, 40000), 430, 450)
+			run.AssertPlayed(0.95, 1.1, 430, 450, 2000, 40000)
 		End Using
 	End Sub
 
@@ -112,10 +109,7 @@ Public Class SourceTests
 				Assert.Equal(0, run.Player.PlayAsync().Result)
 				Thread.Sleep(300)
 				Assert.Equal(0, run.Player.Close())
-				Dim rate, channels As Integer
-				Dim played As Short() = run.Played(rate, channels)
-				Assert.InRange(played.Length / channels / rate, 1.2, 2.0)
-				Assert.InRange(Frequency(played, 2, 1, rate, 0, 48000), 650, 670)
+				run.AssertPlayed(1.2, 2.0, 650, 670, 0, 48000)
 			End Using
 		Finally
 			Environment.SetEnvironmentVariable("SMX5_STANDIN_LINEIN", Nothing)

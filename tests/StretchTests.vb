@@ -9,10 +9,7 @@ Public Class StretchTests
 			Thread.Sleep(1000)
 			Assert.InRange(run.Player.Position.TotalSeconds, 1.2, 1.6)
 			Assert.Equal("End EndOfSource", run.WaitForEnd())
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / channels / rate, 1.9, 2.15)
-			Assert.InRange(Frequency(played, 2, 0, rate, 10000, 44100), 430, 450)
+			run.AssertPlayed(1.9, 2.15, 430, 450, 10000, 44100)
 		End Using
 	End Sub
 
@@ -21,10 +18,7 @@ Public Class StretchTests
 		Using run As New PlayerRun()
 			run.Open(WriteWav("slow.wav", 44100, 2, 2, tone:=Function(s) 440), rate:=0.75F).Wait()
 			Assert.Equal("End EndOfSource", run.PlayToEnd())
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / channels / rate, 2.55, 2.8)
-			Assert.InRange(Frequency(played, 2, 0, rate, 10000, 44100), 320, 340)
+			run.AssertPlayed(2.55, 2.8, 320, 340, 10000, 44100)
 		End Using
 	End Sub
 
@@ -36,10 +30,7 @@ Public Class StretchTests
 			Thread.Sleep(300)
 			run.Player.Seek(TimeSpan.FromSeconds(3))
 			run.WaitForEnd()
-			Dim rate, channels As Integer
-			Dim played As Short() = run.Played(rate, channels)
-			Assert.InRange(played.Length / channels / rate, 0.8, 1.4)
-			Assert.InRange(Frequency(played, 2, 0, rate, played.Length \ 2 - 20000, 15000), 1080, 1120)
+			run.AssertPlayed(0.8, 1.4, 1080, 1120, -20000, 15000)
 		End Using
 	End Sub
 

@@ -182,6 +182,18 @@ Friend Class PlayerRun
 		Return samples.Skip(Math.Max(0, first - first Mod channels)).ToArray()
 	End Function
 
+	''' <summary>
+	''' Checks how long the device played and the tone heard in a stretch of it; a negative
+	''' startFrame counts from the end.
+	''' </summary>
+	Public Sub AssertPlayed(minSeconds As Double, maxSeconds As Double, minHertz As Double, maxHertz As Double, startFrame As Integer, frames As Integer)
+		Dim rate, channels As Integer
+		Dim samples As Short() = Played(rate, channels)
+		Assert.InRange(samples.Length / channels / rate, minSeconds, maxSeconds)
+		If startFrame < 0 Then startFrame += samples.Length \ channels
+		Assert.InRange(Frequency(samples, channels, channels - 1, rate, startFrame, frames), minHertz, maxHertz)
+	End Sub
+
 	Public Sub Dispose() Implements IDisposable.Dispose
 		Player.Close()
 		Player.Dispose()
