@@ -72,7 +72,6 @@ Friend Module modSmx5
 
 	Public Function GetAudioSubTypeDescription(subType As Guid) As String
 		If subType = Guids.AudioFormats.MFAudioFormat_PCM Then Return "PCM"
-		If subType = Guids.AudioFormats.MFAudioFormat_Float Then Return "IEEE Float"
 		If subType = Guids.AudioFormats.MFAudioFormat_Opus Then Return "Opus"
 		Return subType.ToString()
 	End Function

@@ -30,7 +30,7 @@ Namespace MediaFoundation
 		End Function
 
 		Public Sub EnumAudioEndpoints(dataFlow As DataFlow, stateMask As DeviceState, ByRef devices As IMMDeviceCollection) Implements IMMDeviceEnumerator.EnumAudioEndpoints
-			devices = New StandInDeviceCollection(Me.Devices.Where(Function(d) (dataFlow = DataFlow.All OrElse d.Flow = dataFlow) AndAlso (d.State And stateMask) <> 0).ToList())
+			devices = New StandInDeviceCollection(Me.Devices.Where(Function(d) d.Flow = dataFlow AndAlso (d.State And stateMask) <> 0).ToList())
 		End Sub
 
 		Public Sub GetDevice(id As String, ByRef device As IMMDevice) Implements IMMDeviceEnumerator.GetDevice
