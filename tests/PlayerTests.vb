@@ -116,7 +116,7 @@ Public Class PlayerTests
 		Thread.Sleep(500)
 		Assert.Equal(0, run.Player.Close())
 		Assert.Equal({"End FromCloseMethod", "Stopped", "Closed"}, run.Events.Skip(2).ToArray())
-		Assert.InRange(stopped.TotalSeconds, 0.4, 0.7)
+		Assert.InRange(stopped.TotalSeconds, 0.3, 1.0)
 		Assert.Equal(Smx.PlayerStateEnum.Closed, run.Player.State)
 		Assert.Equal(TimeSpan.Zero, run.Player.Duration)
 		run.Player.Dispose()

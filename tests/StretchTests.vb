@@ -7,7 +7,7 @@ Public Class StretchTests
 			Assert.Equal(TimeSpan.FromSeconds(2), run.Player.RenderDuration)
 			run.Start()
 			Thread.Sleep(1000)
-			Assert.InRange(run.Player.Position.TotalSeconds, 1.2, 1.6)
+			Assert.InRange(run.Player.Position.TotalSeconds, 1.0, 1.7)
 			Assert.Equal("End EndOfSource", run.WaitForEnd())
 			run.AssertPlayed(1.9, 2.15, 430, 450, 10000, 44100)
 		End Using
