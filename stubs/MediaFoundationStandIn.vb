@@ -533,13 +533,14 @@ Friend Class StandInSourceReader
 
 	Public Function SetCurrentPosition(ByRef guidTimeFormat As Guid, varPosition As IntPtr) As Integer Implements IMFSourceReader.SetCurrentPosition
 		Dim position As PropVariant = Marshal.PtrToStructure(Of PropVariant)(varPosition)
+		Dim frame As Long = (position.hVal * _source.SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond
 		SyncLock _lock
 			Try
-				_source.SeekFrame((position.hVal * _source.SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond)
+				_source.SeekFrame(frame)
 			Catch ex As COMException
 				Return ex.ErrorCode
 			End Try
-			_srcFrame = (position.hVal * _source.SampleRate + TimeSpan.TicksPerSecond \ 2) \ TimeSpan.TicksPerSecond
+			_srcFrame = frame
 			_outFrame = _srcFrame * _outRate \ _source.SampleRate
 		End SyncLock
 		Return 0
