@@ -1986,6 +1986,7 @@ Public NotInheritable Class SmxPlayer
 											 Dim pMetadata As IMFMetadata = Nothing
 											 Dim propertyNames As PropVariant = Nothing
 											 Dim values As New List(Of Tuple(Of String, String))
+											 Dim failure As Exception = Nothing
 											 Try
 												 Dim propertyName As String
 												 Dim propertyValue As PropVariant = Nothing
@@ -2001,10 +2002,9 @@ Public NotInheritable Class SmxPlayer
 													 pName += Marshal.SizeOf(GetType(IntPtr))
 													 COM.NativeMethods.PropVariantClear(propertyValue)
 												 Next
-												 res.SetResult(Nothing)
 											 Catch ex As Exception
 												 ___BRDebug.AppendException(DebugMode.Maximum, ex)
-												 res.SetException(ex)
+												 failure = ex
 											 Finally
 												 COM.NativeMethods.PropVariantClear(propertyNames)
 												 FinalReleaseComObject(pMetadata, "pMetadata")
@@ -2013,6 +2013,7 @@ Public NotInheritable Class SmxPlayer
 											 ' This is assigned even after a failure, in which
 											 ' case the list holds only the pairs read so far.
 											 Metadata = values
+											 If failure Is Nothing Then res.SetResult(Nothing) Else res.SetException(failure)
 										 End Sub)
 		metadataThread.SetApartmentState(ApartmentState.STA)
 		metadataThread.Start()

@@ -43,7 +43,7 @@ Public Class SourceTests
 			Dim bytes As Byte() = WavBytes(44100, 2, 1, {New String() {"INAM", "Stream title"}, New String() {"IART", "Stream artist"}}, Function(s) 440)
 			Assert.Equal(0, run.Open(Serve(bytes, release), SmxTypes.AudioSourceTypeEnum.AudioStream).Result)
 			Assert.False(run.Player.CanSeek)
-			Assert.True(WaitFor(Function() run.Player.Metadata IsNot Nothing AndAlso run.Player.Metadata.Count = 2, 5))
+			run.Player.AcquireMetadataAsync().Wait()
 			Assert.Equal({"Title:Stream title", "Artist:Stream artist"}, run.Player.Metadata.Select(Function(t) t.Item1 & ":" & t.Item2).ToArray())
 			run.Start()
 			Assert.Equal(1036, run.Player.Seek(TimeSpan.FromSeconds(0.5)))
