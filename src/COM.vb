@@ -42,6 +42,20 @@ Namespace COM
 			result.hVal = value
 			Return result
 		End Function
+
+		''' <summary>
+		''' The value as text: a string as it is, an integer in decimal, any other type Nothing.
+		''' </summary>
+		Public Function ToText() As String
+			Select Case CType(vt, VarEnum)
+				Case VarEnum.VT_LPWSTR : Return Marshal.PtrToStringAuto(pointerValue)
+				Case VarEnum.VT_I4 : Return lVal.ToString()
+				Case VarEnum.VT_UI4 : Return ulVal.ToString()
+				Case VarEnum.VT_I8 : Return hVal.ToString()
+				Case VarEnum.VT_UI8 : Return uhVal.ToString()
+				Case Else : Return Nothing
+			End Select
+		End Function
 	End Structure
 
 	<StructLayout(LayoutKind.Sequential)>

@@ -325,10 +325,9 @@ Public Class SmxAudioFile3
 		Dim pSample As IMFSample = Nothing
 		Dim pMediaBuffer As IMFMediaBuffer = Nothing
 		Dim iCache As New List(Of Short)
-		' Counts 16-bit values, not frames: each frame holds two interleaved channels, so 1024
-		' frames ask for 2048 shorts. This matches the stereo output that both open paths
-		' request.
-		Dim samples As Integer = nFrames * 2
+		' Counts 16-bit values, not frames: each frame holds one value per output channel, so
+		' 1024 stereo frames ask for 2048 shorts.
+		Dim samples As Integer = nFrames * CInt(_outFormat.Channels)
 
 		Try
 			' Agregar elementos del caché a la cola
@@ -476,8 +475,8 @@ Public Class SmxAudioFile3
 			' on this when it halves the byte count.
 			pMediaType.SetUINT32(MF_MT_AUDIO_BITS_PER_SAMPLE, 16)
 			pMediaType.SetUINT32(MF_MT_AUDIO_SAMPLES_PER_SECOND, CInt(_outFormat.SampleRate))
-			' 4 bytes per frame is 2 channels × 2 bytes.
-			pMediaType.SetUINT32(MF_MT_AUDIO_BLOCK_ALIGNMENT, 4)
+			' 2 bytes per channel: stereo frames take 4 bytes, mono frames 2.
+			pMediaType.SetUINT32(MF_MT_AUDIO_BLOCK_ALIGNMENT, CInt(_outFormat.Channels) * 2)
 
 			' Esto es lo mas importante dle código original. Especifica que la salida del SourceReader
 			' es PCM stereo 16 bits a 44100.
@@ -681,7 +680,7 @@ Public Class SmxAudioFile3
 				' ilmt: Los blob son los arreglos de propiedad.Esta rara opción da acceso directo a la fuente
 				propName = Marshal.PtrToStringAuto(Marshal.ReadIntPtr(CType(propNamePtr, IntPtr)))
 				pMetadata.GetProperty(propName, pValues)
-				propValue = (Marshal.PtrToStringAuto(pValues.pointerValue))
+				propValue = pValues.ToText()
 
 				mdLst.Add(New KeyValuePair(Of String, String)(propName, propValue))
 

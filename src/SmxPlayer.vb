@@ -313,16 +313,18 @@ Public NotInheritable Class SmxPlayer
 		___BRDebug.Append2(___BRDebug.DebugMode, $"Params: {sb.ToString()}")
 
 		Dim openThread As New Thread(Sub()
+										 Dim released As Boolean = False
 										 Try
 											 OpenInternal(params)
 											 ' The semaphore is released before Opened is raised,
 											 ' so a handler may call Close or OpenAsync without
 											 ' deadlocking.
 											 _FileChangeInProgressSemaphore.Release()
+											 released = True
 											 RaiseEvent Opened(Me, New SmxPlayerOpenedEventArgs(params.AudioSource, Duration))
 											 res.SetResult(0)
 										 Catch ex As Exception
-											 _FileChangeInProgressSemaphore.Release()
+											 If Not released Then _FileChangeInProgressSemaphore.Release()
 											 ___BRDebug.AppendException2(ex)
 											 res.SetException(ex)
 										 End Try
@@ -443,6 +445,7 @@ Public NotInheritable Class SmxPlayer
 		FinalReleaseComObject(_AudioClient, "_AudioClient")
 		FinalReleaseComObject(_AudioRenderClient, "_AudioRenderClient")
 		FinalReleaseComObject(_AudioClock, "_AudioClock")
+		FinalReleaseComObject(_AudioStreamVolume, "_AudioStreamVolume")
 
 		If _mmNotificationRegistered Then
 			If Smx.MMDeviceEnumerator IsNot Nothing Then
@@ -1520,17 +1523,19 @@ Public NotInheritable Class SmxPlayer
 			Return 1
 		End If
 
+		Dim released As Boolean = False
 		Try
 			Dim result As Integer = CloseInternal(AudioEndReachedReasonEnum.FromCloseMethod, True)
 			' The semaphore is released before Closed is raised, so a handler can open again.
 			_FileChangeInProgressSemaphore.Release()
+			released = True
 			___BRDebug.Append2(___BRDebug.DebugMode, "Raising Closed event")
 			RaiseEvent Closed(Me, New SmxPlayerClosedEventArgs())
 			Return result
 		Catch ex As Exception
 			___BRDebug.AppendException2(ex)
 			Dim hr As Integer = ex.HResult
-			_FileChangeInProgressSemaphore.Release()
+			If Not released Then _FileChangeInProgressSemaphore.Release()
 			' Failures are returned as the exception's HResult, not thrown.
 			Return hr
 		Finally
@@ -1997,7 +2002,7 @@ Public NotInheritable Class SmxPlayer
 												 For index As Integer = 0 To propertyNames.blobVal.Length - 1
 													 propertyName = Marshal.PtrToStringAuto(Marshal.ReadIntPtr(New IntPtr(pName)))
 													 pMetadata.GetProperty(propertyName, propertyValue)
-													 Dim propertyText As String = Marshal.PtrToStringAuto(propertyValue.pointerValue)
+													 Dim propertyText As String = propertyValue.ToText()
 													 values.Add(New Tuple(Of String, String)(propertyName, propertyText))
 													 pName += Marshal.SizeOf(GetType(IntPtr))
 													 COM.NativeMethods.PropVariantClear(propertyValue)

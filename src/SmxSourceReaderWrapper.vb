@@ -135,6 +135,7 @@ Friend Class SmxSourceReaderWrapper
 			End With
 
 			_sourceReaderInterface.SetCurrentMediaType(MediaFoundation.SourceReaderConst.MF_SOURCE_READER_FIRST_AUDIO_STREAM, IntPtr.Zero, outputMediaType)
+			FinalReleaseComObject(mediaType, "mediaType")
 
 			' The format is read back from the reader because rate and alignment for files are
 			' filled in by the reader, not by the requested type.
@@ -237,9 +238,11 @@ Friend Class SmxSourceReaderWrapper
 							hr = _sourceReaderInterface.ReadSample(SourceReaderConst.MF_SOURCE_READER_FIRST_AUDIO_STREAM, 0, streamIndex, flags, tsEntry, pSample)
 							_awaitingSample = False
 
-							If hr = MF_SOURCE_READER_FLAG.MF_SOURCE_READERF_ERROR Then
+							If hr < 0 OrElse (flags And MF_SOURCE_READER_FLAG.MF_SOURCE_READERF_ERROR) = MF_SOURCE_READER_FLAG.MF_SOURCE_READERF_ERROR Then
 								Errored = True
 								_eof = True
+								' The failure is queued for the player, which ends with SourceError.
+								_samples.Add(New SmxSampleInfo(hr, CInt(flags), Nothing, TimeSpan.FromTicks(tsEntry), TimeSpan.Zero))
 								Exit Try
 							End If
 
@@ -247,23 +250,23 @@ Friend Class SmxSourceReaderWrapper
 								_eof = True
 							End If
 							Errored = False
-						End If
 
-						' A sample read while reading is disabled or a flush is pending is
-						' released instead of queued.
-						If ReadingEnabled AndAlso Not _doFlush Then
-							Dim sampleDuration As Long
-							If pSample IsNot Nothing Then
-								pSample.GetSampleDuration(sampleDuration)
+							' A sample read while reading is disabled or a flush is pending is
+							' released instead of queued.
+							If ReadingEnabled AndAlso Not _doFlush Then
+								Dim sampleDuration As Long
+								If pSample IsNot Nothing Then
+									pSample.GetSampleDuration(sampleDuration)
+								End If
+
+								' Persist the sample
+								Dim sampleInfo As New SmxSampleInfo(CInt(hr), CInt(flags), pSample,
+																	TimeSpan.FromTicks(tsEntry), TimeSpan.FromTicks(sampleDuration))
+
+								_samples.Add(sampleInfo)
+							Else
+								FinalReleaseComObject(pSample, "pSample")
 							End If
-
-							' Persist the sample
-							Dim sampleInfo As New SmxSampleInfo(CInt(hr), CInt(flags), pSample,
-																TimeSpan.FromTicks(tsEntry), TimeSpan.FromTicks(sampleDuration))
-
-							_samples.Add(sampleInfo)
-						Else
-							FinalReleaseComObject(pSample, "pSample")
 						End If
 					End If
 				End If
@@ -291,6 +294,7 @@ Friend Class SmxSourceReaderWrapper
 	Public Sub DoFlush()
 		___BRDebug.EnterMethod2(DebugMode.Normal, "", "DoFlush", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 260)
 		ReadingEnabled = False
+		_doFlush = True
 
 		Dim flushThread As New Thread(
 			Sub()
@@ -371,6 +375,9 @@ Friend Class SmxSourceReaderWrapper
 				' Ignored
 			End Try
 		End If
+
+		' The read thread ends on its next pass, before the queue and the reader are released.
+		_readThread?.Join()
 
 		If _samples IsNot Nothing Then
 			_samples.Clear()

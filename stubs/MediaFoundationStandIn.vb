@@ -524,6 +524,7 @@ Friend Class StandInSourceReader
 		pMediaType.GetUINT32(Guids.Attributes.MF_MT_AUDIO_NUM_CHANNELS, channels)
 		pMediaType.GetUINT32(Guids.Attributes.MF_MT_AUDIO_BITS_PER_SAMPLE, bits)
 		If bits <> 16 OrElse channels < 1 OrElse channels > 8 Then Throw Fail(MF_E_INVALIDMEDIATYPE, "Only 16-bit PCM output is supported.")
+		If mediaType.TryGet(Guids.Attributes.MF_MT_AUDIO_BLOCK_ALIGNMENT, value) AndAlso CUInt(value) <> channels * 2UI Then Throw Fail(MF_E_INVALIDMEDIATYPE, "The block alignment does not fit the channels.")
 		SyncLock _lock
 			_outChannels = CInt(channels)
 			If mediaType.TryGet(Guids.Attributes.MF_MT_AUDIO_SAMPLES_PER_SECOND, value) Then _outRate = CInt(value)

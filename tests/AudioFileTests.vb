@@ -45,6 +45,10 @@ Public Class AudioFileTests
 			Assert.Equal(source.Length - 2200, rest.Count)
 			Assert.Empty(file.ReadFileAsync(10).Result)
 		End Using
+		Using monoOut As New SmxAudioFile3(nChannels:=SmxAudioFile3.ChannelsConstants.MONO)
+			monoOut.OpenFileAsync(path).Wait()
+			Assert.Equal(source.Where(Function(v, i) i Mod 2 = 0).Take(1000), monoOut.ReadFileAsync(1000).Result)
+		End Using
 		Using mono As New SmxAudioFile3()
 			mono.OpenFileAsync(WriteWav("mono22.wav", 22050, 1, 0.5)).Wait()
 			Assert.Equal(22050UI, mono.Frequency)

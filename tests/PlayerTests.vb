@@ -37,6 +37,18 @@ Public Class PlayerTests
 				Assert.True(Date.Now - started >= TimeSpan.FromSeconds(0.9))
 				Assert.Equal(Smx.PlayerStateEnum.Closed, run.Player.State)
 				Assert.Equal(0, open(file, speakers).Result)
+
+				' Handlers that throw fail their call, yet an open still holds a close off until it ends.
+				AddHandler run.Player.Opened, Sub(s, e) Throw New InvalidOperationException()
+				AddHandler run.Player.Closed, Sub(s, e) Throw New InvalidOperationException()
+				run.Player.Close()
+				Assert.Throws(Of AggregateException)(Sub() open(file, speakers).Wait())
+				run.Player.Close()
+				Dim pending As Task(Of Integer) = open(Path.Combine(TempFolder, "missing.wav"), speakers)
+				started = Date.Now
+				Assert.Equal(1, run.Player.Close())
+				Assert.True(Date.Now - started >= TimeSpan.FromSeconds(0.8))
+				Assert.Throws(Of AggregateException)(Sub() pending.Wait())
 			End Using
 		Finally
 			Smx.OpenTimeout = saved
