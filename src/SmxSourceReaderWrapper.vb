@@ -219,7 +219,7 @@ Friend Class SmxSourceReaderWrapper
 		Dim streamIndex As UInteger
 		Dim flags As MF_SOURCE_READER_FLAG
 		Dim tsEntry As Long
-		___BRDebug.EnterMethod2(DebugMode.Normal, "", "ReadThread", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 177)
+		___BRDebug.EnterMethod2(DebugMode.Normal, "")
 		Dim pSample As IMFSample = Nothing
 		Dim hr As Integer = 1
 
@@ -282,7 +282,7 @@ Friend Class SmxSourceReaderWrapper
 			___BRDebug.AppendException(DebugMode.Normal, ex)
 		Finally
 			_awaitingSample = False
-			___BRDebug.ExitMethod2(DebugMode.Normal, "", "ReadThread", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 250)
+			___BRDebug.ExitMethod2(DebugMode.Normal, "")
 		End Try
 	End Sub
 
@@ -292,7 +292,7 @@ Friend Class SmxSourceReaderWrapper
 	''' dropped too. Reading stays off until Start is called again.
 	''' </summary>
 	Public Sub DoFlush()
-		___BRDebug.EnterMethod2(DebugMode.Normal, "", "DoFlush", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 260)
+		___BRDebug.EnterMethod2(DebugMode.Normal, "")
 		ReadingEnabled = False
 		_doFlush = True
 
@@ -315,11 +315,11 @@ Friend Class SmxSourceReaderWrapper
 
 		ClearSamples()
 		_doFlush = False
-		___BRDebug.ExitMethod2(DebugMode.Normal, "", "DoFlush", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 289)
+		___BRDebug.ExitMethod2(DebugMode.Normal, "")
 	End Sub
 
 	Private Sub SeekInternal()
-		___BRDebug.EnterMethod2(DebugMode.Normal, _seekTo.ToString(), "SeekInternal", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 295)
+		___BRDebug.EnterMethod2(DebugMode.Normal, _seekTo.ToString())
 		Dim hglobal As IntPtr = IntPtr.Zero
 		Try
 			Dim propvar As PropVariant = PropVariant.FromLong(_seekTo.Ticks)
@@ -338,7 +338,7 @@ Friend Class SmxSourceReaderWrapper
 			' every pass.
 			_seekTo = TimeSpan.FromSeconds(-1)
 			Marshal.FreeHGlobal(hglobal)
-			___BRDebug.ExitMethod2(DebugMode.Normal, "", "SeekInternal", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 316)
+			___BRDebug.ExitMethod2(DebugMode.Normal, "")
 		End Try
 	End Sub
 
@@ -364,7 +364,7 @@ Friend Class SmxSourceReaderWrapper
 	''' aborted rather than waited for. Queued samples are released before the reader itself.
 	''' </summary>
 	Public Sub Close()
-		___BRDebug.EnterMethod2(DebugMode.Normal, "", "Close", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 341)
+		___BRDebug.EnterMethod2(DebugMode.Normal, "")
 		ReadingEnabled = False
 		_state = StateEnum.Closed
 
@@ -402,7 +402,7 @@ Friend Class SmxSourceReaderWrapper
 		_awaitingSample = False
 		FinalReleaseComObject(_sourceReaderInterface, "_sourceReaderInterface")
 		Marshal.CleanupUnusedObjectsInCurrentContext()
-		___BRDebug.ExitMethod2(DebugMode.Normal, "", "Close", "D:\Developer\Repos\SmoothStream5\Smx5\SmxSourceReaderWrapper.vb", 369)
+		___BRDebug.ExitMethod2(DebugMode.Normal, "")
 		Me.disposedValue = True
 	End Sub
 
