@@ -136,7 +136,7 @@ Public Class Smx
 
 #Region "Builder options. See also Configuration.txt"
 
-	Public Shared Property MaxLoopRepeats As UInteger = &HF4240 '1,000,000
+	Public Shared Property MaxLoopRepeats As UInteger = 1000000
 	Public Shared Property OpenTimeout As TimeSpan = TimeSpan.FromSeconds(20)
 	Public Shared Property MinLoopDuration As TimeSpan = TimeSpan.FromSeconds(1)
 	Public Shared Property MaxLoopDuration As TimeSpan = TimeSpan.FromHours(1)

@@ -409,10 +409,9 @@ Public Class SmxAudioFile3
 		Dim newpos As Integer
 		Dim lpBuffer As IntPtr
 
-		' -18 and -20 are the values of FILEACCESS and INVALIDPARAM, and _LastErrorNum is left
-		' unchanged here. _Status 0 means no file is open.
-		If _Status = 0 Then Return -18
-		If nSamples < 0 Then Return -20
+		' _LastErrorNum is left unchanged here. _Status 0 means no file is open.
+		If _Status = 0 Then Return ErrorConstants.FILEACCESS
+		If nSamples < 0 Then Return ErrorConstants.INVALIDPARAM
 
 		EnterMethod(DebugMode.Maximum)
 		' Implementación del método con control de errores. visual basic funciona raro.

@@ -241,7 +241,7 @@ Public NotInheritable Class SmxPlayer
 			_playerThread.Start()
 			AcquireMetadataAsync()
 		Catch ex As Exception
-			___BRDebug.Append2(5, $"({_playerNumber}) " & ex.Message)
+			___BRDebug.Append2(DebugMode.Normal, $"({_playerNumber}) " & ex.Message)
 
 			' Release device resource on failure
 			CloseAudioSource()
@@ -376,11 +376,11 @@ Public NotInheritable Class SmxPlayer
 			streamFlags = AudioClientStreamFlags.SrcDefaultQuality Or AudioClientStreamFlags.AutoConvertPcm
 
 			Dim initialiseAudioClient = Sub()
-											' The shared mode is value 0. The duration is in 100
-											' ns units, the same unit as TimeSpan ticks.
+											' The duration is in 100 ns units, the same unit as
+											' TimeSpan ticks.
 											' AutoConvertPcm lets the source rate differ from the
 											' device mix rate.
-											hr = _AudioClient.Initialize(CType(0, AUDCLNT_SHAREMODE), CUInt(streamFlags), _BufferDuration.Ticks, 0, _outputWaveFormat.Format, Guid.Empty)
+											hr = _AudioClient.Initialize(AUDCLNT_SHAREMODE.AUDCLNT_SHAREMODE_SHARED, CUInt(streamFlags), _BufferDuration.Ticks, 0, _outputWaveFormat.Format, Guid.Empty)
 										End Sub
 
 			' Initialize is always run on an STA thread. hr is captured by the lambda and checked
@@ -810,7 +810,7 @@ Public NotInheritable Class SmxPlayer
 			End If
 		Catch ex As Exception
 			hr = ex.HResult
-			___BRDebug.Append2(10, $"RenderNextBuffer: 0x{ex.HResult.ToString("X8")}: {ex.Message}")
+			___BRDebug.Append2(DebugMode.Maximum, $"RenderNextBuffer: 0x{ex.HResult.ToString("X8")}: {ex.Message}")
 
 		End Try
 
@@ -851,7 +851,7 @@ Public NotInheritable Class SmxPlayer
 		Catch ex As Exception
 			' Read errors are logged and swallowed, so the player thread keeps running. Source
 			' failures reach it through _IsEOF and _endReachedReason set in EnqueueSample.
-			___BRDebug.Append2(10, $"ReadBuffer: {ex.Message}")
+			___BRDebug.Append2(DebugMode.Maximum, $"ReadBuffer: {ex.Message}")
 		End Try
 	End Sub
 
@@ -870,7 +870,7 @@ Public NotInheritable Class SmxPlayer
 											   ' The state is checked again on the worker thread
 											   ' because it may have changed since the transition
 											   ' check. Anything other than Playing completes with
-											   ' 1011.
+											   ' SMX5_E_INVALID_STATE.
 											   If _state = PlayerStateEnum.Playing Then
 												   result = _AudioClient.Stop()
 												   Marshal.ThrowExceptionForHR(result)
@@ -885,11 +885,11 @@ Public NotInheritable Class SmxPlayer
 												   End If
 												   RaiseEvent Paused(Me, New SmxPlayerPausedEventArgs)
 											   Else
-												   result = 1011
+												   result = Errors.SMX5_E_INVALID_STATE
 											   End If
 											   res.SetResult(result)
 										   Catch ex As Exception
-											   ___BRDebug.Append2(10, $"0x{ex.HResult.ToString("X8")} : {ex.Message}")
+											   ___BRDebug.Append2(DebugMode.Maximum, $"0x{ex.HResult.ToString("X8")} : {ex.Message}")
 											   res.SetException(ex)
 										   End Try
 									   End Sub)
@@ -932,7 +932,7 @@ Public NotInheritable Class SmxPlayer
 											 End Select
 											 res.SetResult(playResult)
 										 Catch ex As Exception
-											 ___BRDebug.Append2(10, $"0x{ex.HResult.ToString("X8")} : {ex.Message}")
+											 ___BRDebug.Append2(DebugMode.Maximum, $"0x{ex.HResult.ToString("X8")} : {ex.Message}")
 											 res.SetException(ex)
 										 End Try
 									 End Sub)
@@ -1060,7 +1060,7 @@ Public NotInheritable Class SmxPlayer
 					Throw New InvalidOperationException($"Loops cannot be added while the player is in the {_state} state.")
 			End Select
 		Catch ex As Exception
-			___BRDebug.Append2(5, $"Failed to add loop:{ex.Message}")
+			___BRDebug.Append2(DebugMode.Normal, $"Failed to add loop:{ex.Message}")
 			Throw
 		Finally
 			___BRDebug.ExitMethod2(___BRDebug.DebugMode, $"({_playerNumber})")
@@ -1156,10 +1156,10 @@ Public NotInheritable Class SmxPlayer
 	''' </summary>
 	''' <param name="exitType">A <see cref="ExitLoopEnum"/> value equalling <see cref="ExitLoopEnum.ExitAtNextEnd"/> or <see cref="ExitLoopEnum.ExitNow"/></param>
 	Public Function ExitLoop(exitType As ExitLoopEnum) As Integer
-		' ExitLoop returns 1035 with no active loop, 1040 when too close to the loop end, and 0
-		' otherwise.
+		' ExitLoop returns SMX5_E_NOT_IN_LOOP with no active loop, SMX5_E_EXIT_LOOP_TOO_LATE when
+		' too close to the loop end, and 0 otherwise.
 		If _ActiveLoop = -1 Then
-			Return 1035 ' no active loop
+			Return Errors.SMX5_E_NOT_IN_LOOP
 		End If
 
 		Dim result As Integer
@@ -1202,7 +1202,7 @@ Public NotInheritable Class SmxPlayer
 					If currentPosition + AudioClientBufferSize >= Loop_.End Then
 						' Less than one device buffer before the loop end, the next repeat is
 						' already read and queued, so the exit cannot be scheduled.
-						result = 1040 ' too late to exit loop at next end
+						result = Errors.SMX5_E_EXIT_LOOP_TOO_LATE
 						Exit For
 					Else
 						Loop_.ExitedType = LoopExitedType.ExitedEarly
@@ -1352,9 +1352,9 @@ Public NotInheritable Class SmxPlayer
 			End SyncLock
 			' A zero timestamp is treated as no matching peak, so the levels stay 0.
 			If peak.Timestamp.Ticks > 0 Then
-				' 16-bit peaks are scaled to 0..1 by dividing by 32767.
-				leftLevel = CSng(peak.PeakLeft / 32767)
-				rightLevel = CSng(peak.PeakRight / 32767)
+				' 16-bit peaks are scaled to 0..1.
+				leftLevel = CSng(peak.PeakLeft / Short.MaxValue)
+				rightLevel = CSng(peak.PeakRight / Short.MaxValue)
 			End If
 		End If
 	End Sub
@@ -1370,18 +1370,18 @@ Public NotInheritable Class SmxPlayer
 	End Function
 
 	Private Function SeekInternal(ByRef seekPosition As TimeSpan, Optional fromLoopEvent As Boolean = False, Optional flushReader As Boolean = True) As Integer
-		___BRDebug.EnterMethod(10, $"seekPosition:{seekPosition}, fromLoopEvent:{fromLoopEvent}, flushReader:{flushReader}")
+		___BRDebug.EnterMethod(DebugMode.Maximum, $"seekPosition:{seekPosition}, fromLoopEvent:{fromLoopEvent}, flushReader:{flushReader}")
 		Dim result As Integer = 0
 		Dim entryState As PlayerStateEnum = _state
 		Try
-			' SeekInternal returns 1036 when the source cannot seek and 1011 when a seek is
-			' already running.
+			' SeekInternal returns SMX5_E_NOT_SEEKABLE when the source cannot seek and
+			' SMX5_E_INVALID_STATE when a seek is already running.
 			If Not _CanSeek Then
-				Return 1036
+				Return Errors.SMX5_E_NOT_SEEKABLE
 			End If
 
 			If _state = PlayerStateEnum.Seeking Then
-				Return 1011
+				Return Errors.SMX5_E_INVALID_STATE
 			End If
 
 			_state = PlayerStateEnum.Seeking
@@ -1478,7 +1478,7 @@ Public NotInheritable Class SmxPlayer
 	End Function
 
 	Private Sub SetSourceReaderPosition(sourcePosition As TimeSpan)
-		___BRDebug.EnterMethod(10, $"Seeking source to {sourcePosition}")
+		___BRDebug.EnterMethod(DebugMode.Maximum, $"Seeking source to {sourcePosition}")
 		Try
 			If _IsUsingOpusReader Then
 				_OpusReader.Seek(sourcePosition)
@@ -1544,7 +1544,7 @@ Public NotInheritable Class SmxPlayer
 	End Function
 
 	Private Function CloseInternal(reason As AudioEndReachedReasonEnum, joinPlayerThread As Boolean) As Integer
-		___BRDebug.EnterMethod(5, $"Close reason: {reason} ({_playerNumber})")
+		___BRDebug.EnterMethod(DebugMode.Normal, $"Close reason: {reason} ({_playerNumber})")
 
 		' A second close does nothing and returns 0.
 		If _state <> PlayerStateEnum.Closed AndAlso _state <> PlayerStateEnum.Closing Then
@@ -1594,7 +1594,7 @@ Public NotInheritable Class SmxPlayer
 		If Smx.EnableEventLogging AndAlso Not String.IsNullOrWhiteSpace(msg) Then
 			Try
 				Using appEventLog As New EventLog("Application", ".", _appName)
-					appEventLog.WriteEntry(msg, EventLogEntryType.Warning, 350)
+					appEventLog.WriteEntry(msg, EventLogEntryType.Warning, EventLogId)
 				End Using
 			Catch ex As Exception
 			End Try
@@ -1921,7 +1921,7 @@ Public NotInheritable Class SmxPlayer
 			' There is one peak per 1/20 s of source frames, for example 2,205 frames at 44.1 kHz.
 			' _ticksPerSample at 48 kHz is 208, which SeekInternal aligns to.
 			_peakSample = CInt(Math.Round(_sourceWaveFormat.nSamplesPerSec / 20))
-			_ticksPerSample = CLng(10000000 / _sourceWaveFormat.nSamplesPerSec)
+			_ticksPerSample = CLng(TimeSpan.TicksPerSecond / _sourceWaveFormat.nSamplesPerSec)
 			_playedDuration = TimeSpan.Zero
 
 		Catch ex As Exception
@@ -1966,7 +1966,7 @@ Public NotInheritable Class SmxPlayer
 
 #Region "Source Resolver"
 
-	Private _resolverFlags As UInteger = &H10011UI
+	Private _resolverFlags As UInteger = CUInt(MF_RESOLUTION_FLAG.MF_RESOLUTION_MEDIASOURCE Or MF_RESOLUTION_FLAG.MF_RESOLUTION_CONTENT_DOES_NOT_HAVE_TO_MATCH_EXTENSION_OR_MIME_TYPE Or MF_RESOLUTION_FLAG.MF_RESOLUTION_READ)
 
 #End Region
 
@@ -2265,7 +2265,7 @@ Public NotInheritable Class SmxPlayer
 				' The buffer is only cut when the end lies more than 1 ms (10,000 ticks) after the
 				' sample start and at least 1 ms before the sample end. Otherwise the whole buffer
 				' is queued unchanged.
-				If (beforeEndTicks > 10000) AndAlso (beforeEndTicks + 10000 <= sampleDuration.Ticks) Then
+				If (beforeEndTicks > TimeSpan.TicksPerMillisecond) AndAlso (beforeEndTicks + TimeSpan.TicksPerMillisecond <= sampleDuration.Ticks) Then
 					Dim numFrames As UInt64 = CType(TicksToFrames(beforeEndTicks, _sourceWaveFormat.nSamplesPerSec, _sourceWaveFormat.nBlockAlign), ULong)
 					pitchsize = CInt(numFrames * CType(_sourceWaveFormat.nBlockAlign, ULong))
 					sampleDuration = TimeSpan.FromTicks(beforeEndTicks)
@@ -2337,7 +2337,7 @@ Public NotInheritable Class SmxPlayer
 		Dim peakLeft As Short
 		Dim peakRight As Short
 		Dim sample As New Sample32(0)
-		Dim ticksPerFrame As Double = 10000000 / _sourceWaveFormat.nSamplesPerSec
+		Dim ticksPerFrame As Double = TimeSpan.TicksPerSecond / _sourceWaveFormat.nSamplesPerSec
 		Dim frameCount As Integer = pSrc.Length
 
 		For frame As Integer = 1 To frameCount
