@@ -272,7 +272,7 @@ Public Class Smx
 		Finally
 			' A result of 0 clears the flag. Any other value leaves it set, so a later call will
 			' try to shut down again.
-			_isInitialised = (CBool(ret))
+			_isInitialised = CBool(ret)
 			___BRDebug.ExitMethod()
 		End Try
 

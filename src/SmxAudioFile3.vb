@@ -363,13 +363,13 @@ Public Class SmxAudioFile3
 
 				' Add data to iCache and lpBuffer (iCache and lpBuffer will be the same)
 				' Introducir datos en iCache y lpBuffer (iCache y lpBuffer serán iguales)
-				Dim ppBuffer As IntPtr = CType(0, IntPtr)
+				Dim ppBuffer As IntPtr = IntPtr.Zero
 				Dim pdwLength As Integer = 0
 				pSample.ConvertToContiguousBuffer(pMediaBuffer)
 				pMediaBuffer.Lock(ppBuffer, Nothing, pdwLength)
 				' pdwLength is in bytes and the output is 16-bit PCM, so 4096 bytes give 2048
 				' shorts.
-				Dim lpBuffer = CType(Array.CreateInstance(GetType(Short), pdwLength \ 2), Short())
+				Dim lpBuffer(pdwLength \ 2 - 1) As Short
 				Marshal.Copy(ppBuffer, lpBuffer, 0, pdwLength / 2)
 
 				pMediaBuffer.Unlock()
@@ -419,7 +419,7 @@ Public Class SmxAudioFile3
 		' 2) Rellena el PropVariant con la posición actual multiplicado por 1000
 		' 3) Estable la nueva posición con contenida en el PropVariant
 		' 4) Es MUY importante limpiar el caché de lectura.
-		lpBuffer = CType(0, IntPtr) 
+		lpBuffer = IntPtr.Zero
 		Try
 			If nSamples < 0 Then
 				nSamples = 0
@@ -430,8 +430,7 @@ Public Class SmxAudioFile3
 				Dim position = TimeSpan.FromTicks(CLng(nSamples * TimeSpan.TicksPerSecond / _opusReader.WaveFormat.nSamplesPerSec))
 				_opusReader.Seek(position)
 			Else
-				' In git master mf-managed, solve casting ambiguity                    
-				Dim pv = PropVariant.FromLong(CType((CType(nSamples, Double) / CType(CType(Frequency, Integer), Double)) * 10000000L, Int64))
+				Dim pv = PropVariant.FromLong(CLng(nSamples / Frequency * TimeSpan.TicksPerSecond))
 
 				' setup the VARIANT structure to seek the time request.
 				lpBuffer = Marshal.AllocHGlobal(Marshal.SizeOf(pv))
@@ -480,7 +479,7 @@ Public Class SmxAudioFile3
 			' Esto es lo mas importante dle código original. Especifica que la salida del SourceReader
 			' es PCM stereo 16 bits a 44100.
 			' Le pide al source reader que decodifique el audio automaticamente.
-			_reader.SetCurrentMediaType(MF_SOURCE_READER_FIRST_AUDIO_STREAM, CType(0, IntPtr), pMediaType)
+			_reader.SetCurrentMediaType(MF_SOURCE_READER_FIRST_AUDIO_STREAM, IntPtr.Zero, pMediaType)
 		Catch ex As Exception
 			AppendException2(ex)
 			Throw
@@ -582,7 +581,7 @@ Public Class SmxAudioFile3
 
 			' The _resolver is exclusive to each instance of SmxAudioFile3
 			' so each instance will but able to open one file.
-			_resolver.BeginCreateObjectFromURL(url, _resolverFlags, pStore, pCancelCookie, pIAsyncCallback, CType(0, IntPtr))
+			_resolver.BeginCreateObjectFromURL(url, _resolverFlags, pStore, pCancelCookie, pIAsyncCallback, IntPtr.Zero)
 
 			' Invoke sets the event only when it obtains a media source. If resolution fails
 			' there, this wait runs until the timeout and then cancels.

@@ -150,7 +150,7 @@ Friend Class SmxBufferQueue : Implements IDisposable
       If Me._IsDrained OrElse sampleCount >= 2 Then
         ' Get samples from stretch filter
         Dim samples As Single() = New Single(sampleCount - 1) {}
-        Dim err As Integer = CInt(Me._StretchFilter.PopSamples(samples, sampleCount))
+        Dim err As Integer = Me._StretchFilter.PopSamples(samples, sampleCount)
         ' Only a zero result with a positive count produces output. Otherwise the popped samples
         ' are dropped and the time is not advanced.
         If err = 0 AndAlso sampleCount > 0 Then

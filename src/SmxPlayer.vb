@@ -604,7 +604,7 @@ Public NotInheritable Class SmxPlayer
 				Thread.EndThreadAffinity()
 			End If
 		Else
-			___BRDebug.Append2(___BRDebug.DebugMode, $"Renderer: Not using MMCSS as {"UseMMCSS"} is not set.")
+			___BRDebug.Append2(___BRDebug.DebugMode, $"Renderer: Not using MMCSS as UseMMCSS is not set.")
 		End If
 
 		Do While keepThreadAlive
@@ -843,9 +843,9 @@ Public NotInheritable Class SmxPlayer
 					EnqueueSample(_OpusReader.GetSample())
 				End If
 			ElseIf _SourceReaderWrapper IsNot Nothing Then
-				Dim _sampleInfo As SmxSampleInfo = _SourceReaderWrapper.GetSample()
-				If _sampleInfo IsNot Nothing Then
-					EnqueueSample(_sampleInfo)
+				Dim sampleInfo As SmxSampleInfo = _SourceReaderWrapper.GetSample()
+				If sampleInfo IsNot Nothing Then
+					EnqueueSample(sampleInfo)
 				End If
 			End If
 		Catch ex As Exception
@@ -967,7 +967,6 @@ Public NotInheritable Class SmxPlayer
 						' The volume goes to the stereo pair of the SMX channel: channel 2 sets
 						' device channels 4 and 5.
 						Dim Channel As UInteger = CUInt(CInt(openParams.Channels) * 2)
-						newVolume = Math.Min(Math.Max(newVolume, 0F), 1.0F)
 						result = _AudioStreamVolume.SetChannelVolume(Channel, newVolume)
 						' LastSetVolume is updated only when the first channel of the pair was
 						' set.
@@ -1822,10 +1821,8 @@ Public NotInheritable Class SmxPlayer
 		Dim pIPropStore As IntPtr
 
 		Try
-			Dim IID_IPropertyStore As Guid = Guids.IID_IPropertyStore
-
 			' CoCreate the memory based property store in STA mode
-			Marshal.ThrowExceptionForHR(NativeMethods.PSCreateMemoryPropertyStore(IID_IPropertyStore, pIPropStore))
+			Marshal.ThrowExceptionForHR(NativeMethods.PSCreateMemoryPropertyStore(Guids.IID_IPropertyStore, pIPropStore))
 			pStore = TryCast(Marshal.GetObjectForIUnknown(pIPropStore), IPropertyStore)
 
 			If params.SourceType = AudioSourceTypeEnum.AudioStream Then
@@ -2163,7 +2160,7 @@ Public NotInheritable Class SmxPlayer
 			' The first sample after an open or seek fixes the start position that Position is
 			' measured from.
 			If _setStartTime Then
-				_startPosition = (PropVariant.FromLong(pSample.Timestamp.Ticks))
+				_startPosition = PropVariant.FromLong(pSample.Timestamp.Ticks)
 				_setStartTime = False
 			End If
 
@@ -2230,12 +2227,12 @@ Public NotInheritable Class SmxPlayer
 
 					' A buffer ending exactly at the loop end needs no trimming. The reader is
 					' only sent back to the start while repeats remain.
-					If (pSample.Timestamp + sampleDuration = Loop_.[End]) Then
+					If (pSample.Timestamp + sampleDuration = Loop_.End) Then
 						Loop_.RepeatsRead += 1UI
 						If (Loop_.RepeatsRead < Loop_.RepeatCount) AndAlso (Loop_.ExitedType = LoopExitedType.None) Then
 							searchPosition = Loop_.Start
 						End If
-					ElseIf (pSample.Timestamp < Loop_.[End]) AndAlso (pSample.Timestamp + sampleDuration > Loop_.[End]) Then
+					ElseIf (pSample.Timestamp < Loop_.End) AndAlso (pSample.Timestamp + sampleDuration > Loop_.End) Then
 
 						Loop_.RepeatsRead += 1UI
 						' reached the end of the loop
@@ -2260,14 +2257,14 @@ Public NotInheritable Class SmxPlayer
 				' end is queued. Example: loop end 20.000 s, sample at 19.950 s lasting 100 ms.
 				' That gives 500,000 ticks before the end, kept as 50 ms, or 2,205 frames at 44.1
 				' kHz.
-				Dim beforeEndTicks As Long = _Loops(exitedLoop).[End].Ticks - pSample.Timestamp.Ticks
+				Dim beforeEndTicks As Long = _Loops(exitedLoop).End.Ticks - pSample.Timestamp.Ticks
 
 				' The buffer is only cut when the end lies more than 1 ms (10,000 ticks) after the
 				' sample start and at least 1 ms before the sample end. Otherwise the whole buffer
 				' is queued unchanged.
 				If (beforeEndTicks > TimeSpan.TicksPerMillisecond) AndAlso (beforeEndTicks + TimeSpan.TicksPerMillisecond <= sampleDuration.Ticks) Then
-					Dim numFrames As UInt64 = CType(TicksToFrames(beforeEndTicks, _sourceWaveFormat.nSamplesPerSec, _sourceWaveFormat.nBlockAlign), ULong)
-					pitchsize = CInt(numFrames * CType(_sourceWaveFormat.nBlockAlign, ULong))
+					Dim numFrames As Long = TicksToFrames(beforeEndTicks, _sourceWaveFormat.nSamplesPerSec, _sourceWaveFormat.nBlockAlign)
+					pitchsize = CInt(numFrames * _sourceWaveFormat.nBlockAlign)
 					sampleDuration = TimeSpan.FromTicks(beforeEndTicks)
 					sampleCount = CInt(numFrames)
 				End If
@@ -2276,10 +2273,10 @@ Public NotInheritable Class SmxPlayer
 			End If
 			' This shortens the buffer to the trimmed frame count when the loop end was inside it.
 			buffer = buffer.Take(sampleCount).ToArray
-			If _state <> PlayerStateEnum.[Seeking] Then
+			If _state <> PlayerStateEnum.Seeking Then
 				' Buffers read past the end of a loop that is still repeating arrive before the
 				' seek back takes effect. They are dropped.
-				If (exitedLoop > -1) AndAlso (CInt(_Loops(exitedLoop).ExitedType) = CInt(LoopExitedType.None)) AndAlso (pSample.Timestamp > _Loops(exitedLoop).End) Then
+				If (exitedLoop > -1) AndAlso (_Loops(exitedLoop).ExitedType = LoopExitedType.None) AndAlso (pSample.Timestamp > _Loops(exitedLoop).End) Then
 					' the buffer lies beyond the end of the current loop, skip it
 				ElseIf (buffer IsNot Nothing) Then
 					_bufferQueue.Add(New AudioBuffer(sampleDuration, pSample.Timestamp, enteredLoop, exitedLoop, buffer))
@@ -2328,7 +2325,7 @@ Public NotInheritable Class SmxPlayer
 	Friend Sub PostProcessBuffer(ByRef buffer As AudioBuffer)
 		' Without SMX the output is stereo, so there is one Int32 per frame. With SMX each frame
 		' takes _outputIntsPerFrame slots, and the unused pairs stay zero, which is silence.
-		Dim outputData As Integer() = DirectCast(Array.CreateInstance(GetType(Integer), Convert.ToInt32(buffer.Data.Length * _outputIntsPerFrame)), Integer())
+		Dim outputData(buffer.Data.Length * _outputIntsPerFrame - 1) As Integer
 		PostProcessBuffer(buffer.Data, outputData, buffer.LoopIndex, _outputIntsPerFrame, buffer.Timestamp.Ticks)
 		buffer.Data = outputData
 	End Sub

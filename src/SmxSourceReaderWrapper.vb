@@ -225,7 +225,7 @@ Friend Class SmxSourceReaderWrapper
 
 		Try
 			Do
-				If Not (Not ReadingEnabled Or Errored) Then
+				If ReadingEnabled AndAlso Not Errored Then
 					If _seekTo >= TimeSpan.Zero Then
 						SeekInternal()
 					End If
@@ -260,7 +260,7 @@ Friend Class SmxSourceReaderWrapper
 								End If
 
 								' Persist the sample
-								Dim sampleInfo As New SmxSampleInfo(CInt(hr), CInt(flags), pSample,
+								Dim sampleInfo As New SmxSampleInfo(hr, CInt(flags), pSample,
 																	TimeSpan.FromTicks(tsEntry), TimeSpan.FromTicks(sampleDuration))
 
 								_samples.Add(sampleInfo)
