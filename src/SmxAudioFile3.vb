@@ -302,7 +302,7 @@ Public Class SmxAudioFile3
 	Public Function ReadFileAsync(nFrames As Integer) As Task(Of Short())
 		Dim tcs = New TaskCompletionSource(Of Short())()
 
-		Dim creator = New Thread(Sub()
+		Dim readThread = New Thread(Sub()
 			Try
 				' ReadFile catches its own failures into _LastErrorNum, so this task usually
 				' completes with a result, possibly an empty array.
@@ -312,8 +312,8 @@ Public Class SmxAudioFile3
 				tcs.SetException(ex)
 			End Try
 		End Sub)
-		creator.Priority = ThreadPriority.AboveNormal
-		creator.Start()
+		readThread.Priority = ThreadPriority.AboveNormal
+		readThread.Start()
 
 		Return tcs.Task
 	End Function
@@ -653,7 +653,7 @@ Public Class SmxAudioFile3
 		Dim pMetadata As IMFMetadata = Nothing
 		' se agrega matadata.
 		Dim pPropNames As PropVariant = Nothing
-		Dim pValues As PropVariant
+		Dim pValue As PropVariant
 		Dim propNamePtr As Long
 		Dim propName As String
 		Dim propValue As String
@@ -666,7 +666,7 @@ Public Class SmxAudioFile3
 		Try
 			_mediaSource.CreatePresentationDescriptor(presDescriptor)
 			Marshal.ThrowExceptionForHR(NativeMethods.MFGetService(_mediaSource, MF_METADATA_PROVIDER_SERVICE, IID_IMFMetadataProvider, metadataProvider))
-			pValues = New PropVariant()
+			pValue = New PropVariant()
 			metadataProvider.GetMFMetadata(presDescriptor, 0, 0, pMetadata)
 			pMetadata.GetAllPropertyNames(pPropNames)
 
@@ -677,14 +677,14 @@ Public Class SmxAudioFile3
 				' El puntero tiene que ser alento y deferencial desde y hasta un apuntador por cada elm.
 				' ilmt: Los blob son los arreglos de propiedad.Esta rara opción da acceso directo a la fuente
 				propName = Marshal.PtrToStringAuto(Marshal.ReadIntPtr(CType(propNamePtr, IntPtr)))
-				pMetadata.GetProperty(propName, pValues)
-				propValue = pValues.ToText()
+				pMetadata.GetProperty(propName, pValue)
+				propValue = pValue.ToText()
 
 				mdLst.Add(New KeyValuePair(Of String, String)(propName, propValue))
 
 				propNamePtr += Marshal.SizeOf(GetType(IntPtr))
-				' Frees the value before the next GetProperty reuses pValues.
-				COM.NativeMethods.PropVariantClear(pValues)
+				' Frees the value before the next GetProperty reuses pValue.
+				COM.NativeMethods.PropVariantClear(pValue)
 				i += 1
 			End While
 		Catch ex As Exception

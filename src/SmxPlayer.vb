@@ -42,7 +42,7 @@ Public NotInheritable Class SmxPlayer
 	Private _lastBufferDuration As TimeSpan
 	Private ReadOnly _FileChangeInProgressSemaphore As New SemaphoreSlim(1)
 	Private _openParams As New SmxOpenSourceParams
-	Private _peakSample As Integer
+	Private _framesPerPeak As Integer
 	Private _IsUsingOpusReader As Boolean
 	Private _lastBufferRenderTime As Date
 	Private _outputIntsPerFrame As Integer
@@ -775,31 +775,31 @@ Public NotInheritable Class SmxPlayer
 				Return hr
 			End If
 
-			Dim numFramesPaddingY As UInteger
-			hr = _AudioClient.GetCurrentPadding(numFramesPaddingY)
+			Dim numFramesPadding As UInteger
+			hr = _AudioClient.GetCurrentPadding(numFramesPadding)
 			Marshal.ThrowExceptionForHR(hr)
 
 			' Data is Int32, so Length * 4 gives bytes, and dividing by the output block gives
 			' frames. For 16-bit stereo (block 4), 441 ints make 441 frames. For 8 channels (block
 			' 16), 1,764 ints make 441 frames.
-			Dim numFramesAvailableY As UInteger = CUInt((abuffer.Data.Length * 4) / _outputWaveFormat.Format.nBlockAlign)
+			Dim numFramesAvailable As UInteger = CUInt((abuffer.Data.Length * 4) / _outputWaveFormat.Format.nBlockAlign)
 			' This is the free space in the device buffer, in frames: requested buffer length
 			' times rate, minus padding. Example: 0.1 s * 48,000 - 3,000 queued = 1,800 frames
 			' free.
-			Dim numFramesX As Double = _BufferDuration.TotalSeconds * CUInt(_outputWaveFormat.Format.nSamplesPerSec) - numFramesPaddingY
+			Dim numFramesFree As Double = _BufferDuration.TotalSeconds * CUInt(_outputWaveFormat.Format.nSamplesPerSec) - numFramesPadding
 
 			' A buffer that does not fit stays at the front of the queue and is tried again on the
 			' next pass of the player thread.
-			If numFramesX < numFramesAvailableY Then
+			If numFramesFree < numFramesAvailable Then
 				Return CInt(HResult.AUDCLNT_E_BUFFER_TOO_LARGE)
 			End If
 
 			Dim pData As IntPtr
-			hr = _AudioRenderClient.GetBuffer(numFramesAvailableY, pData)
+			hr = _AudioRenderClient.GetBuffer(numFramesAvailable, pData)
 			If hr = 0 Then
 				Marshal.Copy(abuffer.Data, 0, pData, abuffer.Data.Length)
 
-				_AudioRenderClient.ReleaseBuffer(numFramesAvailableY, AudioClientBufferFlags.None)
+				_AudioRenderClient.ReleaseBuffer(numFramesAvailable, AudioClientBufferFlags.None)
 
 				_lastBufferRenderTime = DateAndTime.Now
 
@@ -865,7 +865,7 @@ Public NotInheritable Class SmxPlayer
 		End If
 
 		Dim result As Integer = 0
-		Dim paauseThread As New Thread(Sub()
+		Dim pauseThread As New Thread(Sub()
 										   Try
 											   ' The state is checked again on the worker thread
 											   ' because it may have changed since the transition
@@ -893,7 +893,7 @@ Public NotInheritable Class SmxPlayer
 											   res.SetException(ex)
 										   End Try
 									   End Sub)
-		paauseThread.Start()
+		pauseThread.Start()
 		___BRDebug.ExitMethod2(___BRDebug.DebugMode, $"({_playerNumber})")
 		Return res.Task
 	End Function
@@ -966,12 +966,12 @@ Public NotInheritable Class SmxPlayer
 					If _AudioStreamVolume IsNot Nothing AndAlso openParams IsNot Nothing Then
 						' The volume goes to the stereo pair of the SMX channel: channel 2 sets
 						' device channels 4 and 5.
-						Dim Channel As UInteger = CUInt(CInt(openParams.Channels) * 2)
-						result = _AudioStreamVolume.SetChannelVolume(Channel, newVolume)
+						Dim channel As UInteger = CUInt(CInt(openParams.Channels) * 2)
+						result = _AudioStreamVolume.SetChannelVolume(channel, newVolume)
 						' LastSetVolume is updated only when the first channel of the pair was
 						' set.
 						If result = 0 Then
-							result = _AudioStreamVolume.SetChannelVolume(Channel + 1, newVolume)
+							result = _AudioStreamVolume.SetChannelVolume(channel + 1, newVolume)
 							_LastSetVolume = newVolume
 						End If
 					End If
@@ -1182,9 +1182,9 @@ Public NotInheritable Class SmxPlayer
 				Loop_.ExitedType = LoopExitedType.ExitedEarly
 				' Seeking 1 ms past the end puts the position outside the loop, so it is not
 				' re-entered.
-				Dim searchPosition As TimeSpan = Loop_.End + TimeSpan.FromMilliseconds(1)
+				Dim seekPosition As TimeSpan = Loop_.End + TimeSpan.FromMilliseconds(1)
 
-				SeekInternal(searchPosition)
+				SeekInternal(seekPosition)
 
 			ElseIf exitType = ExitLoopEnum.ExitAtNextEnd Then
 				' exit after this loop
@@ -1236,19 +1236,19 @@ Public NotInheritable Class SmxPlayer
 		_bufferQueue.GetBack(ab)
 		_ActiveLoop = -1
 
-		Dim searchPosition As TimeSpan
+		Dim seekPosition As TimeSpan
 		If ab IsNot Nothing Then
-			searchPosition = ab.Timestamp + ab.Duration
+			seekPosition = ab.Timestamp + ab.Duration
 		Else
-			searchPosition = _Loops(loopIndex).End
+			seekPosition = _Loops(loopIndex).End
 		End If
 
 		' The repositioning runs on its own thread but is joined, so the call is synchronous.
-		Dim searchThread As New Thread(Sub()
-										   SetSourceReaderPosition(searchPosition)
+		Dim seekThread As New Thread(Sub()
+										   SetSourceReaderPosition(seekPosition)
 									   End Sub)
-		searchThread.Start()
-		searchThread.Join()
+		seekThread.Start()
+		seekThread.Join()
 	End Sub
 
 	Private Function EnterLoop(index As Integer) As Integer
@@ -1629,7 +1629,7 @@ Public NotInheritable Class SmxPlayer
 		Duration = TimeSpan.Zero
 		_renderDuration = TimeSpan.Zero
 		_MaxDuration = TimeSpan.Zero
-		_peakSample = 0
+		_framesPerPeak = 0
 		_CanSeek = False
 		_CanPause = False
 		_UseSmx = False
@@ -1917,7 +1917,7 @@ Public NotInheritable Class SmxPlayer
 
 			' There is one peak per 1/20 s of source frames, for example 2,205 frames at 44.1 kHz.
 			' _ticksPerSample at 48 kHz is 208, which SeekInternal aligns to.
-			_peakSample = CInt(Math.Round(_sourceWaveFormat.nSamplesPerSec / 20))
+			_framesPerPeak = CInt(Math.Round(_sourceWaveFormat.nSamplesPerSec / 20))
 			_ticksPerSample = CLng(TimeSpan.TicksPerSecond / _sourceWaveFormat.nSamplesPerSec)
 			_playedDuration = TimeSpan.Zero
 
@@ -2093,7 +2093,7 @@ Public NotInheritable Class SmxPlayer
 
 #Region "Sample Queue"
 	Private Sub EnqueueSample(pSample As SmxSampleInfo)
-		Dim _pMediaBuffer As IMFMediaBuffer = Nothing
+		Dim pMediaBuffer As IMFMediaBuffer = Nothing
 		Dim sampleDurationM100NS As Long
 		Dim sampleDuration As TimeSpan
 		Dim sampleTime As Long
@@ -2176,11 +2176,11 @@ Public NotInheritable Class SmxPlayer
 			End If
 
 			sampleDurationM100NS = 0
-			Dim pitchsize As Integer = 0
+			Dim bufferLength As Integer = 0
 			Dim mustLoop As Boolean = False
 			Dim enteredLoop As Integer = -1
 			Dim exitedLoop As Integer = -1
-			Dim searchPosition As TimeSpan = TimeSpan.FromSeconds(-1)
+			Dim seekPosition As TimeSpan = TimeSpan.FromSeconds(-1)
 			Dim sampleCount As Integer = 0
 
 			pSample.MFSample.GetSampleDuration(sampleDurationM100NS)
@@ -2189,19 +2189,19 @@ Public NotInheritable Class SmxPlayer
 			pSample.MFSample.GetSampleTime(sampleTime)
 
 			' Combine the buffers into one contiguous buffer
-			pSample.MFSample.ConvertToContiguousBuffer(_pMediaBuffer)
+			pSample.MFSample.ConvertToContiguousBuffer(pMediaBuffer)
 
 			' Retrieve the pointer to the buffer
 			Dim data As System.IntPtr
-			_pMediaBuffer.Lock(data, Nothing, pitchsize)
+			pMediaBuffer.Lock(data, Nothing, bufferLength)
 
 			' Each Int32 holds one source frame, so this sizing assumes a 4-byte block (16-bit
 			' stereo). For example, 17,640 locked bytes / 4 = 4,410 frames, which is 100 ms at
 			' 44.1 kHz.
-			Dim buffer(CInt(pitchsize / _sourceWaveFormat.nBlockAlign - 1)) As Int32
-			Marshal.Copy(data, buffer, 0, CInt(pitchsize / _sourceWaveFormat.nBlockAlign))
+			Dim buffer(CInt(bufferLength / _sourceWaveFormat.nBlockAlign - 1)) As Int32
+			Marshal.Copy(data, buffer, 0, CInt(bufferLength / _sourceWaveFormat.nBlockAlign))
 
-			sampleCount = CInt(pitchsize / _sourceWaveFormat.nBlockAlign)
+			sampleCount = CInt(bufferLength / _sourceWaveFormat.nBlockAlign)
 
 			' An empty sample is dropped. The Finally block still unlocks and releases it.
 			If sampleCount <= 0 Then
@@ -2230,7 +2230,7 @@ Public NotInheritable Class SmxPlayer
 					If (pSample.Timestamp + sampleDuration = Loop_.End) Then
 						Loop_.RepeatsRead += 1UI
 						If (Loop_.RepeatsRead < Loop_.RepeatCount) AndAlso (Loop_.ExitedType = LoopExitedType.None) Then
-							searchPosition = Loop_.Start
+							seekPosition = Loop_.Start
 						End If
 					ElseIf (pSample.Timestamp < Loop_.End) AndAlso (pSample.Timestamp + sampleDuration > Loop_.End) Then
 
@@ -2239,7 +2239,7 @@ Public NotInheritable Class SmxPlayer
 
 						If (Loop_.RepeatsRead < Loop_.RepeatCount) AndAlso (Loop_.ExitedType = LoopExitedType.None) Then
 							mustLoop = True
-							searchPosition = Loop_.Start
+							seekPosition = Loop_.Start
 						End If
 
 						' The first loop whose end this buffer crosses ends the search.
@@ -2264,7 +2264,7 @@ Public NotInheritable Class SmxPlayer
 				' is queued unchanged.
 				If (beforeEndTicks > TimeSpan.TicksPerMillisecond) AndAlso (beforeEndTicks + TimeSpan.TicksPerMillisecond <= sampleDuration.Ticks) Then
 					Dim numFrames As Long = TicksToFrames(beforeEndTicks, _sourceWaveFormat.nSamplesPerSec, _sourceWaveFormat.nBlockAlign)
-					pitchsize = CInt(numFrames * _sourceWaveFormat.nBlockAlign)
+					bufferLength = CInt(numFrames * _sourceWaveFormat.nBlockAlign)
 					sampleDuration = TimeSpan.FromTicks(beforeEndTicks)
 					sampleCount = CInt(numFrames)
 				End If
@@ -2284,8 +2284,8 @@ Public NotInheritable Class SmxPlayer
 			End If
 			' The reader is repositioned after the buffer is queued. The next read returns audio
 			' from the loop start.
-			If searchPosition >= TimeSpan.Zero Then
-				SetSourceReaderPosition(searchPosition)
+			If seekPosition >= TimeSpan.Zero Then
+				SetSourceReaderPosition(seekPosition)
 			End If
 
 			_IsEOF = False
@@ -2300,12 +2300,12 @@ Public NotInheritable Class SmxPlayer
 		Finally
 			' The media buffer is unlocked before it and the sample are released, on every exit
 			' path.
-			If _pMediaBuffer IsNot Nothing Then
-				_pMediaBuffer.Unlock()
+			If pMediaBuffer IsNot Nothing Then
+				pMediaBuffer.Unlock()
 			End If
 
 			FinalReleaseComObject(pSample?.MFSample, "sample")
-			FinalReleaseComObject(_pMediaBuffer, "pMediaBuffer")
+			FinalReleaseComObject(pMediaBuffer, "pMediaBuffer")
 
 		End Try
 
@@ -2364,9 +2364,9 @@ Public NotInheritable Class SmxPlayer
 				pDest(frame - 1) = sample.Sample
 			End If
 
-			' For files and streams a peak is recorded every _peakSample frames, with the
+			' For files and streams a peak is recorded every _framesPerPeak frames, with the
 			' timestamp at the end of that block, and the running maximum is then reset.
-			If _openParams.SourceType <> AudioSourceTypeEnum.LineIn AndAlso frame >= _peakSample AndAlso frame Mod _peakSample = 0 Then
+			If _openParams.SourceType <> AudioSourceTypeEnum.LineIn AndAlso frame >= _framesPerPeak AndAlso frame Mod _framesPerPeak = 0 Then
 				Dim peakTime As TimeSpan = TimeSpan.FromTicks(CLng(timestamp + frame * ticksPerFrame))
 				InsertPeak(peakTime, peakLeft, peakRight, loopIndex)
 				peakLeft = 0
@@ -2382,7 +2382,7 @@ Public NotInheritable Class SmxPlayer
 		End If
 
 		' A buffer shorter than one peak block still yields one peak, timed at its end.
-		If frameCount < _peakSample Then
+		If frameCount < _framesPerPeak Then
 			Dim lastPeakTime As TimeSpan = TimeSpan.FromTicks(CLng(timestamp + frameCount * ticksPerFrame))
 			InsertPeak(lastPeakTime, peakLeft, peakRight, loopIndex)
 		End If
@@ -2400,7 +2400,7 @@ Public NotInheritable Class SmxPlayer
 
 	' Async callback arrives after BeginCreateObjectFromURL
 	Private Sub Invoke(pAsyncResult As IMFAsyncResult) Implements IMFAsyncCallback.Invoke
-		Dim ObjectType As Integer
+		Dim objectType As Integer
 		' Get the IUnknown pointer from pResult
 		If pAsyncResult IsNot Nothing Then
 			___BRDebug.EnterMethod2(___BRDebug.DebugMode, $"({_playerNumber})")
@@ -2408,10 +2408,10 @@ Public NotInheritable Class SmxPlayer
 				Marshal.ThrowExceptionForHR(pAsyncResult.GetStatus)
 				Dim pUnk As Object = Nothing
 				If _SourceResolver IsNot Nothing Then
-					Marshal.ThrowExceptionForHR(_SourceResolver.EndCreateObjectFromURL(pAsyncResult, ObjectType, pUnk))
+					Marshal.ThrowExceptionForHR(_SourceResolver.EndCreateObjectFromURL(pAsyncResult, objectType, pUnk))
 					' Only object type 0, a media source, is accepted. Any other result leaves the
 					' open to time out.
-					If ObjectType = 0 Then
+					If objectType = 0 Then
 						' Set the Media Source for the Source Reader
 						_MediaSource = DirectCast(pUnk, IMFMediaSource)
 						_OpenSourceWaitEvent.Set()
