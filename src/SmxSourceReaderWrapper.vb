@@ -191,8 +191,6 @@ Friend Class SmxSourceReaderWrapper
 			_readThread.IsBackground = True
 			_readThread.Start()
 			Return hr
-		Catch ex As Exception
-			Throw
 		Finally
 			FinalReleaseComObject(outputMediaType, "outputMediaType")
 			FinalReleaseComObject(mediaType, "mediaType")
@@ -381,14 +379,6 @@ Friend Class SmxSourceReaderWrapper
 
 		If _samples IsNot Nothing Then
 			_samples.Clear()
-		End If
-
-		If _samples IsNot Nothing Then
-			_samples.Dispose()
-		End If
-
-		If _readSampleMutex IsNot Nothing Then
-			_readSampleMutex.Dispose()
 		End If
 
 		If _samples IsNot Nothing Then
