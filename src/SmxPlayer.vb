@@ -786,7 +786,7 @@ Public NotInheritable Class SmxPlayer
 			' This is the free space in the device buffer, in frames: requested buffer length
 			' times rate, minus padding. Example: 0.1 s * 48,000 - 3,000 queued = 1,800 frames
 			' free.
-			Dim numFramesFree As Double = _BufferDuration.TotalSeconds * CUInt(_outputWaveFormat.Format.nSamplesPerSec) - numFramesPadding
+			Dim numFramesFree As Double = _BufferDuration.TotalSeconds * _outputWaveFormat.Format.nSamplesPerSec - numFramesPadding
 
 			' A buffer that does not fit stays at the front of the queue and is tried again on the
 			' next pass of the player thread.
@@ -1571,8 +1571,8 @@ Public NotInheritable Class SmxPlayer
 			StopInternal()
 
 			If _bufferQueue IsNot Nothing Then
-				_bufferQueue?.Clear()
-				_bufferQueue?.Dispose()
+				_bufferQueue.Clear()
+				_bufferQueue.Dispose()
 				_bufferQueue = Nothing
 			End If
 
