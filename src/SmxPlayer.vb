@@ -2029,24 +2029,27 @@ Public NotInheritable Class SmxPlayer
 		End Get
 		Friend Set(value As List(Of Tuple(Of String, String)))
 			' MetadataChanged is raised only when the "name:value" lines, joined by new lines,
-			' differ from before. Replacing a list with equal content raises nothing.
-			Dim oldValue As String = Nothing
-			If _metadata IsNot Nothing Then
-				oldValue = Join(_metadata.Select(Function(sp As Tuple(Of String, String)) sp.Item1 & ":" & sp.Item2).ToArray, System.Environment.NewLine)
-			End If
-			Dim newValue As String = Nothing
-			If value IsNot Nothing Then
-				newValue = Join(value.Select(Function(sp As Tuple(Of String, String)) sp.Item1 & ":" & sp.Item2).ToArray, System.Environment.NewLine)
-			End If
-			_metadata = value
+			' differ from before. Replacing a list with equal content raises nothing. The compare
+			' and the assignment are one step, so two reads that overlap raise it once.
+			SyncLock _metadataLock
+				Dim oldValue As String = Nothing
+				If _metadata IsNot Nothing Then
+					oldValue = Join(_metadata.Select(Function(sp As Tuple(Of String, String)) sp.Item1 & ":" & sp.Item2).ToArray, System.Environment.NewLine)
+				End If
+				Dim newValue As String = Nothing
+				If value IsNot Nothing Then
+					newValue = Join(value.Select(Function(sp As Tuple(Of String, String)) sp.Item1 & ":" & sp.Item2).ToArray, System.Environment.NewLine)
+				End If
+				_metadata = value
+				If Object.Equals(oldValue, newValue) Then Return
+			End SyncLock
 			' raise event
-			If Not Object.Equals(oldValue, newValue) Then
-				RaiseEvent MetadataChanged(Me, EventArgs.Empty)
-			End If
+			RaiseEvent MetadataChanged(Me, EventArgs.Empty)
 		End Set
 	End Property
 
 	Private _metadata As List(Of Tuple(Of String, String))
+	Private ReadOnly _metadataLock As New Object
 
 #End Region
 
